@@ -1,0 +1,222 @@
+Imports boUDOExt
+
+''' <summary>
+''' Before an update, builds an inspection document from the rows flagged U_Qc = "Y" when
+''' U_UpType is "CrApQcDoc"; batched rows give one line per batch.
+''' </summary>
+Public Class Q0E130
+    Inherits UDOExt
+
+    ''' <summary>
+    ''' The Finally resets the flag to "0" on every path; the reset inside the If repeats it.
+    ''' </summary>
+    Private Sub Q0E130_OnUpdate(ByVal BeforeAction As Boolean, ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer) Handles MyBase.OnUpdate
+        ' on before actions
+        If BeforeAction = True Then
+            Dim lsType As String
+            lsType = MyBusinessObject.GetValue("U_UpType", et_ArrayOffset.Header, 0)
+            If lsType = "CrApQcDoc" Then
+                Try
+                    CreateApQcOrder(BubbleEvent, ErrorID)
+                    If BubbleEvent = False Then
+                        MyBusinessObject.SetValue("U_UpType", "0", et_ArrayOffset.Header, 0)
+                    End If
+                Catch ex As Exception
+                    Throw
+                Finally
+                    MyBusinessObject.SetValue("U_UpType", "0", et_ArrayOffset.Header, 0)
+                End Try
+            End If
+        End If
+    End Sub
+
+    '根据委外发料创建委外加工报检
+    Private Sub CreateApQcOrder(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer)
+        ' Created before the Try so the Finally can always release it.
+        Dim oApQc As BusinessObject = MyBusinessObject.CreateBusinessObject("Q0100")
+        Dim dagApQcH As DataAccessGate
+        Dim dagApQcR As DataAccessGate
+        Dim SqlItm As DataTable
+
+        '批次信息(U_PdnLine, 批次行)
+        Dim dicBatch As New SortedList(Of Integer, List(Of Integer))
+        Dim lisBatchLine As New List(Of Integer)
+        Dim iPdnLine As Integer
+        Dim iBatchLine As Integer
+
+        Dim lsItmCode As String
+        Dim lsItmName As String
+        Dim lsItmVer As String
+        Dim lsItmVerN As String
+        Dim lsItmMgType As String
+        Dim lsUom As String
+        Dim lsDistNum As String
+
+        Dim ldQty As Double
+        Dim liChrg As Integer
+
+        Dim lsCardCode As String
+        Dim lsCardName As String
+
+        Dim liApQcEntry As Integer
+        Dim liLine As Integer
+        Dim lsQcFlag As String
+
+        Dim blCont As Boolean
+
+
+        Try
+            SqlItm = MyBusinessObject.GetDataTable("Q0_Sql")
+
+            '不创建维修领料
+            blCont = False
+            ' get dag - header, row, etc.
+            Dim dagHeader As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
+            Dim dagRow As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Detail)
+            Dim dagBatch As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.ChildTable2)
+
+            ' Implicit conversion to Integer; a non-numeric value throws and is handled by the
+            ' Catch below.
+            Dim liDlnEntry As Integer = dagHeader.GetValue("DocEntry", 0)
+            Dim liDlnNum As Integer = dagHeader.GetValue("DocNum", 0)
+
+
+            lsCardCode = dagHeader.GetValue("U_CardCode", 0)
+            lsCardName = dagHeader.GetValue("U_CardName", 0)
+
+            dagApQcH = oApQc.GetDAG(et_ArrayOffset.Header)
+            dagApQcR = oApQc.GetDAG(et_ArrayOffset.Detail)
+
+            dagApQcH.SetValue("U_BsType", "B3180", 0)
+            dagApQcH.SetValue("U_DocDate", Today.ToString("yyyyMMdd"), 0)
+            dagApQcH.SetValue("U_Creator", dagHeader.GetValue("U_ShipUser", 0), 0)
+            dagApQcH.SetValue("U_BPLId", dagHeader.GetValue("U_BPLId", 0), 0)
+            ' Reads the QC type from settings; with no match, U_QcType stays unset, and only
+            ' the first column of the first row is used.
+            Dim strSQL As String = "select U_QcType from [@Q0192] where Code='Q0' and U_ObjType='B3180'"
+            Try
+                SqlItm.ExecuteQuery(strSQL)
+                If SqlItm.Rows.Count > 0 Then
+                    dagApQcH.SetValue("U_QcType", SqlItm.GetValue(0, 0), 0)
+                End If
+            Catch ex As Exception
+                Throw
+            Finally
+                ' Cleared in Finally so the shared "Q0_Sql" table holds no rows from this
+                ' query.
+                SqlItm.Clear()
+            End Try
+
+            dagApQcR.SetRecordsCount(0)
+            For x As Integer = 0 To dagBatch.GetRecordsCount - 1
+                Integer.TryParse(dagBatch.GetValue("U_ItemLine", x), iPdnLine)
+                lsDistNum = dagBatch.GetValue("U_DistNumber", x)
+                If dicBatch.ContainsKey(iPdnLine) = False Then
+                    lisBatchLine = New List(Of Integer)
+                    lisBatchLine.Add(x)
+                    dicBatch.Add(iPdnLine, lisBatchLine)
+                Else
+                    dicBatch(iPdnLine).Add(x)
+                End If
+            Next
+
+            ' An empty or unparsable U_ApQcEntry reads as 0, so such rows count as not yet
+            ' sent.
+            For i As Integer = 0 To dagRow.GetRecordsCount - 1
+                lsQcFlag = dagRow.GetValue("U_Qc", i)
+                Integer.TryParse(dagRow.GetValue("U_ApQcEntry", i), liApQcEntry)
+                If lsQcFlag = "Y" AndAlso liApQcEntry = 0 Then
+                    ' LineId is the key that matches a row to its batches.
+                    Integer.TryParse(dagRow.GetValue("LineId", i), iPdnLine)
+                    lsItmCode = dagRow.GetValue("U_ItemCode", i)
+                    lsItmName = dagRow.GetValue("U_ItemName", i)
+                    lsItmVer = dagRow.GetValue("U_ItemVer", i)
+                    lsItmVerN = dagRow.GetValue("U_ItemVerN", i)
+                    lsItmMgType = dagRow.GetValue("U_ItmMgrType", i)
+                    lsUom = dagRow.GetValue("U_Uom", i)
+                    '收货行有批次
+                    If dicBatch.ContainsKey(iPdnLine) = True Then
+                        lisBatchLine = dicBatch.Item(iPdnLine)
+                        For Each iBatchLine In lisBatchLine
+                            lsDistNum = dagBatch.GetValue("U_DistNumber", iBatchLine)
+                            Double.TryParse(dagBatch.GetValue("U_Quantity", iBatchLine), ldQty)
+                            ' Grow by one, keeping existing rows, then write at the new last
+                            ' index.
+                            liLine = dagApQcR.GetRecordsCount
+                            dagApQcR.SetRecordsCount(liLine + 1, True)
+                            liLine = dagApQcR.GetRecordsCount - 1
+
+                            dagApQcR.SetValue("U_ItemCode", lsItmCode, liLine)
+                            dagApQcR.SetValue("U_ItemName", lsItmName, liLine)
+                            dagApQcR.SetValue("U_ItemVer", lsItmVer, liLine)
+                            dagApQcR.SetValue("U_ItemVerN", lsItmVerN, liLine)
+                            dagApQcR.SetValue("U_ItmMgrType", lsItmMgType, liLine)
+                            dagApQcR.SetValue("U_DistNumber", lsDistNum, liLine)
+                            dagApQcR.SetValue("U_Uom", lsUom, liLine)
+
+                            dagApQcR.SetValue("U_ApQcQty", ldQty.ToString, liLine)
+                            dagApQcR.SetValue("U_OpenQcQty", ldQty.ToString, liLine)
+                            dagApQcR.SetValue("U_BsType", "B3180", liLine)
+                            dagApQcR.SetValue("U_BsEntry", liDlnEntry.ToString, liLine)
+                            dagApQcR.SetValue("U_BsNum", liDlnNum.ToString, liLine)
+                            dagApQcR.SetValue("U_BsLine", iPdnLine.ToString, liLine)
+                            dagApQcR.SetValue("U_CardCode", lsCardCode, liLine)
+                            dagApQcR.SetValue("U_CardName", lsCardName, liLine)
+                        Next
+                    Else
+                        '新增行
+                        Double.TryParse(dagRow.GetValue("U_DlnQty", i), ldQty)
+                        liLine = dagApQcR.GetRecordsCount
+                        dagApQcR.SetRecordsCount(liLine + 1, True)
+                        liLine = dagApQcR.GetRecordsCount - 1
+
+                        dagApQcR.SetValue("U_ItemCode", lsItmCode, liLine)
+                        dagApQcR.SetValue("U_ItemName", lsItmName, liLine)
+                        dagApQcR.SetValue("U_ItemVer", lsItmVer, liLine)
+                        dagApQcR.SetValue("U_ItemVerN", lsItmVerN, liLine)
+                        dagApQcR.SetValue("U_ItmMgrType", lsItmMgType, liLine)
+                        dagApQcR.SetValue("U_Uom", lsUom, liLine)
+                        dagApQcR.SetValue("U_ApQcQty", ldQty.ToString, liLine)
+
+                        dagApQcR.SetValue("U_OpenQcQty", ldQty.ToString, liLine)
+                        dagApQcR.SetValue("U_BsType", "B3180", liLine)
+                        dagApQcR.SetValue("U_BsEntry", liDlnEntry.ToString, liLine)
+                        dagApQcR.SetValue("U_BsNum", liDlnNum.ToString, liLine)
+                        dagApQcR.SetValue("U_BsLine", iPdnLine.ToString, liLine)
+                        dagApQcR.SetValue("U_CardCode", lsCardCode, liLine)
+                        dagApQcR.SetValue("U_CardName", lsCardName, liLine)
+                    End If
+                    ' Moves the quantity to U_ApQcQty and zeroes U_DlnQty on the row being
+                    ' saved.
+                    dagRow.SetValue("U_ApQcQty", dagRow.GetValue("U_DlnQty", i), i)
+                    dagRow.SetValue("U_DlnQty", "0", i)
+                End If
+            Next
+
+            ' Nothing to inspect cancels the update rather than adding an empty document.
+            If dagApQcR.GetRecordsCount = 0 Then
+                BubbleEvent = False
+                ErrorID = -10
+                SetError("Q0E120", "没有可报检的行！")
+            Else
+                Dim liRes As Integer
+                liRes = oApQc.Add(False)
+
+                If liRes <> 0 Then
+                    ErrorID = liRes
+                    BubbleEvent = False
+                End If
+
+            End If
+        Catch ex As Exception
+            MyBusinessObject.Message("Q0E120", ex.ToString, Nothing, 69)
+            BubbleEvent = False
+            ErrorID = -10
+        Finally
+            If oApQc IsNot Nothing Then
+                oApQc.ReleaseObject()
+            End If
+        End Try
+    End Sub
+
+End Class
