@@ -43,7 +43,7 @@ Public Class Q0210
                         ' ends the loop in the Catch below.
                         For i = 0 To poDagLine.GetRecordsCount - 1
                             lsWoEntry = poDagLine.GetValue("U_WoEntry", i)
-                            Decimal.TryParse(lsWoEntry, liWoEntry)
+                            Integer.TryParse(lsWoEntry, liWoEntry)
                             Decimal.TryParse(poDagLine.GetValue("U_Quantity", i), ldQuantity)
                             lsDealType = poDagLine.GetValue("U_DealType", i)
                             '处理方式为退料
