@@ -347,7 +347,7 @@ Public Class Q0100
             Dim bCmpPlus As Boolean = True
             Dim dQcQtyPlus As Decimal
             For z As Integer = 0 To dag_ApQcOrigion.GetRecordsCount() - 1
-                Decimal.TryParse(dag_ApQcOrigion.GetValue("U_OpenQcQty"), dQcQtyPlus)
+                Decimal.TryParse(dag_ApQcOrigion.GetValue("U_OpenQcQty", z), dQcQtyPlus)
                 ' U_CreateQc is reset to "N" on every line, whether or not a document was created
                 ' for it.
                 dag_ApQcOrigion.SetValue("U_CreateQc", "N", z)
