@@ -559,8 +559,8 @@ Public Class Q0210
                         poDagLineWoPcs.SetRecordsCount(i + 1, True)
                         poDagLineWoPcs.SetValue("LineId", loDT.GetValue("LineId", i), i)
                         '工序字段
-                        poDagLineWoPcs.SetValue("U_RouteCode", loDT.GetValue("U_RouteCode", i)) '工艺路线代码
-                        poDagLineWoPcs.SetValue("U_RouteVer", loDT.GetValue("U_RouteVer", i)) '工艺路线版本
+                        poDagLineWoPcs.SetValue("U_RouteCode", loDT.GetValue("U_RouteCode", i), i) '工艺路线代码
+                        poDagLineWoPcs.SetValue("U_RouteVer", loDT.GetValue("U_RouteVer", i), i) '工艺路线版本
                         poDagLineWoPcs.SetValue("U_PcsNo", loDT.GetValue("U_PcsNo", i), i) '段号
                         poDagLineWoPcs.SetValue("U_PcsCode", loDT.GetValue("U_PcsCode", i), i) '工序代码
                         poDagLineWoPcs.SetValue("U_PcsName", loDT.GetValue("U_PcsName", i), i) '工序名称
@@ -591,16 +591,16 @@ Public Class Q0210
                         poDagLineWoPcs.SetValue("U_DpchTo", loDT.GetValue("U_DpchTo", i), i) '派工至上工序
                         poDagLineWoPcs.SetValue("U_DfltRscGrp", loDT.GetValue("U_DfltRscGrp", i), i) '默认资源组
                         poDagLineWoPcs.SetValue("U_DfltRscGpN", loDT.GetValue("U_DfltRscGpN", i), i) '默认资源组名称
-                        poDagLineWoPcs.SetValue("U_PreLineIds", loDT.GetValue("U_PreLineIds", i)) '前制程
-                        poDagLineWoPcs.SetValue("U_NxtLineIds", loDT.GetValue("U_NxtLineIds", i)) '后制程
-                        poDagLineWoPcs.SetValue("U_CpType", loDT.GetValue("U_CpType", i)) '工序类型
-                        poDagLineWoPcs.SetValue("U_CpQty", loDT.GetValue("U_CpQty", i)) '生产数量
-                        poDagLineWoPcs.SetValue("U_CpTime", loDT.GetValue("U_CpTime", i)) '生产时间
-                        poDagLineWoPcs.SetValue("U_CpTimeUom", loDT.GetValue("U_CpTimeUom", i)) '时间单位
-                        poDagLineWoPcs.SetValue("U_PBufTime", loDT.GetValue("U_PBufTime", i)) '前缓时间
-                        poDagLineWoPcs.SetValue("U_PBufUom", loDT.GetValue("U_PBufUom", i)) '前缓冲单位
-                        poDagLineWoPcs.SetValue("U_NBufTime", loDT.GetValue("U_NBufTime", i)) '后缓时间
-                        poDagLineWoPcs.SetValue("U_NBufUom", loDT.GetValue("U_NBufUom", i)) '后缓冲单位
+                        poDagLineWoPcs.SetValue("U_PreLineIds", loDT.GetValue("U_PreLineIds", i), i) '前制程
+                        poDagLineWoPcs.SetValue("U_NxtLineIds", loDT.GetValue("U_NxtLineIds", i), i) '后制程
+                        poDagLineWoPcs.SetValue("U_CpType", loDT.GetValue("U_CpType", i), i) '工序类型
+                        poDagLineWoPcs.SetValue("U_CpQty", loDT.GetValue("U_CpQty", i), i) '生产数量
+                        poDagLineWoPcs.SetValue("U_CpTime", loDT.GetValue("U_CpTime", i), i) '生产时间
+                        poDagLineWoPcs.SetValue("U_CpTimeUom", loDT.GetValue("U_CpTimeUom", i), i) '时间单位
+                        poDagLineWoPcs.SetValue("U_PBufTime", loDT.GetValue("U_PBufTime", i), i) '前缓时间
+                        poDagLineWoPcs.SetValue("U_PBufUom", loDT.GetValue("U_PBufUom", i), i) '前缓冲单位
+                        poDagLineWoPcs.SetValue("U_NBufTime", loDT.GetValue("U_NBufTime", i), i) '后缓时间
+                        poDagLineWoPcs.SetValue("U_NBufUom", loDT.GetValue("U_NBufUom", i), i) '后缓冲单位
                     Next
                 End If
             End If
