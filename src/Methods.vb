@@ -1,5 +1,3 @@
-Imports boUDOExt
-
 ''' <summary>
 ''' Helpers shared by the extension classes.
 ''' </summary>

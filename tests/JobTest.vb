@@ -1,5 +1,3 @@
-Imports System.Collections.Generic
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
