@@ -39,12 +39,9 @@ Public NotInheritable Class Company
     ''' <summary>Creates a document of an object code, with its extension class when OUDO names one.</summary>
     Public Shared Function CreateBusinessObject(ByVal lsCode As String) As BusinessObject
         Dim loBo As New BusinessObject(lsCode)
-        Dim lsExt As String = Nothing
-        If TableExists("OUDO") Then
-            Dim loRes = Query("select ExtName from OUDO where Code = @c", New Dictionary(Of String, Object) From {{"@c", lsCode}})
-            If loRes.Rows.Count > 0 Then lsExt = loRes.Rows(0)(0).ToString()
-        End If
-        If Not String.IsNullOrEmpty(lsExt) Then
+        Dim loRes = Query("select ExtName from OUDO where Code = @c", New Dictionary(Of String, Object) From {{"@c", lsCode}})
+        Dim lsExt As String = If(loRes.Rows.Count > 0, loRes.Rows(0)(0).ToString(), "")
+        If lsExt <> "" Then
             Dim loExt As UDOExt = CType(Activator.CreateInstance(Type.GetType(lsExt, True)), UDOExt)
             loBo.Attach(loExt)
         End If

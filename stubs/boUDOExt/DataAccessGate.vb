@@ -88,7 +88,7 @@ Public Class DataAccessGate
     End Sub
 
     ''' <summary>Adds field = value; conditions are joined by AND.</summary>
-    Public Sub AddStaticCondition(ByVal lsField As String, ByVal liOp As et_QRYOpType, ByVal lsValue As String, Optional ByVal liRel As et_QRYRelType = et_QRYRelType.qrt_And)
+    Public Sub AddStaticCondition(ByVal lsField As String, ByVal liOp As et_QRYOpType, ByVal lsValue As String, Optional ByVal liRel As et_QRYRelType = et_QRYRelType.qrt_NoRel)
         moConditions.Add(New KeyValuePair(Of String, String)(lsField, lsValue))
     End Sub
 

@@ -24,7 +24,6 @@ End Enum
 
 Public Enum et_QRYRelType
     qrt_NoRel
-    qrt_And
 End Enum
 
 Public Class UDOException
