@@ -71,6 +71,6 @@ Public Class Q0100Tests
              insert into [@Q0181] (Code, U_QcType, U_QcCode) values ('I1', '-1', 'QI1')")
         Assert.Equal(-10, CreateRecords("X", Line("I1", "", "1"), Line("I2", "", "1"), Line("I1", "", "1")))
         Assert.Equal("E Q0100002 创建质检单失败！第2行物料未维护质检方案！", Messages.Last())
-        Assert.Equal({"I1|QI1"}, Rows("select U_ItemCode, U_QcCode from [@Q0110]"))
+        Assert.Equal("0", Value("select count(*) from [@Q0110]"))
     End Sub
 End Class

@@ -99,11 +99,18 @@ Public Class Q0ETests
         Assert.Equal({"1|B3150|ann|1", "2|B3150|ann|1"}, Rows("select DocEntry, U_BsType, U_Creator, U_BPLId from [@Q0100]"))
         Assert.Equal({"1|I1||10|10|1|1|V1||PCS", "2|I2|B1|3|3|1|2|V1|20261101|", "3|I2|B2|1|1|1|2|V1||", "1|I1||10|10|2|1|V1||PCS"},
                      Rows("select LineId, U_ItemCode, ifnull(U_DistNumber, ''), U_ApQcQty, U_OpenQcQty, U_BsEntry, U_BsLine, U_CardCode, ifnull(U_MnfDate, ''), ifnull(U_Uom, '') from [@Q0101] where LineId = 1 or DocEntry = 1"))
-        ' Before an update the receipt quantity moves to U_ApQcQty on the saved lines.
-        Assert.Equal({"1|0|10", "2|0|4", "3|4|", "4|0|", "5|1|"}, Rows("select LineId, U_PdnQty, ifnull(U_ApQcQty, '') from [@B3151] where DocEntry = 2"))
+        ' After an add and before an update the receipt quantity moves to U_ApQcQty on the saved lines.
+        Dim laMoved = {"1|0|10", "2|0|4", "3|4|", "4|0|", "5|1|"}
+        Assert.Equal(laMoved, Rows("select LineId, U_PdnQty, ifnull(U_ApQcQty, '') from [@B3151] where DocEntry = 1"))
+        Assert.Equal(laMoved, Rows("select LineId, U_PdnQty, ifnull(U_ApQcQty, '') from [@B3151] where DocEntry = 2"))
+        Assert.Equal({"0", "0"}, Rows("select U_UpType from [@B3150]"))
+        Assert.Equal(0, Save("{'object':'B3150','action':'update','key':'1','dags':{'1':[{'U_Remarks':'edited'}]}}"))
         Assert.Equal(-10, Save("{'object':'B3150','action':'update','key':'2','dags':{'1':[{'U_UpType':'CrApQcDoc'}]}}"))
         Assert.Equal("E Q0E120 没有可报检的行！", Messages.Last())
         Assert.Equal(2, Rows("select * from [@Q0100]").Count)
+        ' An add with nothing to inspect is cancelled and stores no receipt.
+        Assert.Equal(-10, Save("{'object':'B3150','action':'add','dags':{'1':[{'U_CardCode':'V3','U_UpType':'CrApQcDoc'}],'12':[{'LineId':'1','U_QC':'N','U_PdnQty':'1','U_ItemCode':'I1'}]}}"))
+        Assert.Equal({"1", "2"}, Rows("select DocEntry from [@B3150] order by DocEntry"))
     End Sub
 
     <Fact>

@@ -109,11 +109,23 @@ Public Class BusinessObject
     End Sub
 
     ''' <summary>
-    ''' With lbTrigger, raises OnIsValid(True) and On&lt;Action&gt;(True); only if BubbleEvent stays True is
-    ''' the document written, then On&lt;Action&gt;(False). Returns 0, or the ErrorID the handlers set
-    ''' (-1 where they cancelled without one, or an exception escaped).
+    ''' One action is one transaction: it runs inside a savepoint (nested for the documents that handlers
+    ''' save meanwhile), released when it returns 0 and rolled back when it is cancelled or throws.
     ''' </summary>
     Private Function Act(ByVal lsAction As String, ByVal lbTrigger As Boolean, ByVal loWrite As Action) As Integer
+        Company.Execute("savepoint act", Nothing)
+        Dim liResult As Integer = Run(lsAction, lbTrigger, loWrite)
+        If liResult <> 0 Then Company.Execute("rollback to act", Nothing)
+        Company.Execute("release act", Nothing)
+        Return liResult
+    End Function
+
+    ''' <summary>
+    ''' With lbTrigger, raises OnIsValid(True) and On&lt;Action&gt;(True); only if BubbleEvent stays True is
+    ''' the document written, then On&lt;Action&gt;(False), and what that handler changed is written too.
+    ''' Returns 0, or the ErrorID the handlers set (-1 where they cancelled without one, or an exception escaped).
+    ''' </summary>
+    Private Function Run(ByVal lsAction As String, ByVal lbTrigger As Boolean, ByVal loWrite As Action) As Integer
         Dim lbBubble As Boolean = True
         Dim liError As Integer = 0
         Dim loExt As UDOExt = If(lbTrigger, moExt, Nothing)
@@ -125,6 +137,7 @@ Public Class BusinessObject
             End If
             loWrite()
             If loExt IsNot Nothing Then loExt.Raise(lsAction, False, lbBubble, liError)
+            If loExt IsNot Nothing AndAlso lbBubble Then Write()
         Catch ex As Exception
             Company.Say(et_WarningLevel.et_WL_Error, msCode, ex.Message)
             Return -1
