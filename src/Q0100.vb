@@ -61,13 +61,14 @@ Public Class Q0100
                 Dim dag_Head As DataAccessGate = Me.MyBusinessObject.GetDAG(et_ArrayOffset.et_AO_Head)
                 Dim dag_ApQcOrigion As DataAccessGate = Me.MyBusinessObject.GetDAG(et_ArrayOffset.et_AO_ApQcOrigion)
 
-                ' Only the first line's U_QCNum is read. If it is non-empty, the cancel is
-                ' refused.
-                Dim U_QCNum As String = dag_ApQcOrigion.GetValue("U_QCNum", 0)
+                ' Every line's U_QCNum is read. If any is non-empty, the cancel is refused.
+                For intI As Integer = 0 To dag_ApQcOrigion.GetRecordsCount() - 1
+                    Dim U_QCNum As String = dag_ApQcOrigion.GetValue("U_QCNum", intI)
 
-                If Not String.IsNullOrEmpty(U_QCNum) Then
-                    Throw New Exception("报检单已生成质检单，不能取消！")
-                End If
+                    If Not String.IsNullOrEmpty(U_QCNum) Then
+                        Throw New Exception("报检单已生成质检单，不能取消！")
+                    End If
+                Next
 
             Catch ex As Exception
                 BubbleEvent = False
@@ -123,6 +124,8 @@ Public Class Q0100
                 U_ItemCode = dag_ApQcOrigion.GetValue("U_ItemCode")
                 U_ItemVer = dag_ApQcOrigion.GetValue("U_ItemVer")
 
+                ' The previous line's document is released before the next one is created.
+                If sCmp IsNot Nothing Then sCmp.ReleaseObject()
                 sCmp = MyBusinessObject.CreateBusinessObject("Q0110")
                 dag_QcDoc = sCmp.GetDAG(et_ArrayOffset.et_AO_Head)
                 dag_QcLine_ItmDoc = sCmp.GetDAG(et_ArrayOffset.et_AO_QcLines)

@@ -17,9 +17,12 @@ Public Class ValidationTests
         Save("{'object':'Q0100','action':'add','dags':{'12':[{'U_ItemCode':'I1','U_QCNum':'7'},{'U_ItemCode':'I2'}]}}")
         Assert.Equal(-10, Save("{'object':'Q0100','action':'cancel','key':'1'}"))
         Assert.Equal("N", Value("select Canceled from [@Q0100]"))
+        ' A QC number on a later line refuses it too.
         Save("{'object':'Q0100','action':'add','dags':{'12':[{'U_ItemCode':'I1'},{'U_ItemCode':'I2','U_QCNum':'7'}]}}")
-        Assert.Equal(0, Save("{'object':'Q0100','action':'cancel','key':'2'}"))
-        Assert.Equal("Y", Value("select Canceled from [@Q0100] where DocEntry = 2"))
+        Assert.Equal(-10, Save("{'object':'Q0100','action':'cancel','key':'2'}"))
+        Save("{'object':'Q0100','action':'add','dags':{'12':[{'U_ItemCode':'I1'},{'U_ItemCode':'I2'}]}}")
+        Assert.Equal(0, Save("{'object':'Q0100','action':'cancel','key':'3'}"))
+        Assert.Equal({"1|N", "2|N", "3|Y"}, Rows("select DocEntry, Canceled from [@Q0100]"))
     End Sub
 
     <Fact>
