@@ -76,9 +76,13 @@ Public Class Q0110
             Integer.TryParse(loBsDag.GetValue("DocEntry", 0), liDocEntry)
             Integer.TryParse(loBsDag.GetValue("DocNum", 0), liDocNum)
 
-            ' A missing or unparsable defect quantity parses to 0, so no document is created; the
-            ' business object and data table from 64 and 65 are still released in Finally.
-            If lnQty > 0 Then
+            Dim liDlEntry As Integer
+            Integer.TryParse(loBsDag.GetValue("U_DlEntry", 0), liDlEntry)
+
+            ' A missing or unparsable defect quantity parses to 0, and a record already linked to a
+            ' nonconforming document has U_DlEntry, so no document is created; the business object
+            ' and data table from 64 and 65 are still released in Finally.
+            If lnQty > 0 AndAlso liDlEntry <= 0 Then
                 '标头信息
                 loDag = loBo.GetDAG(et_ArrayOffset.am_First)
                 loDagGrid = loBo.GetDAG(et_ArrayOffset.am_Offset12)
@@ -106,35 +110,31 @@ Public Class Q0110
 
                 '获取单位,工序,工单号,制造BOM信息
                 If lsSourType = "M0320" Then
-                    lsSql = "select  t12.InvntryUom,t11.U_PcsCode,t11.U_PcsDesp,t11.U_PcsNo,t21.U_WoEntry,t21.U_WoNum  ,t22.U_BOMVer,t22.U_BOMVerN
-                        from [@Q0110]　t10 
+                    lsSql = RecordDeclare() & "select  t12.InvntryUom,t11.U_PcsCode,t11.U_PcsDesp,t11.U_PcsNo,t21.U_WoEntry,t21.U_WoNum  ,t22.U_BOMVer,t22.U_BOMVerN
+                        from (select @ApQcEntry U_ApQcEntry, @ApQcLine U_ApQcLine, @ItemCode U_ItemCode) t10
                         inner join [dbo].[@Q0101] t11 on t10.U_ApQcEntry=t11.DocEntry and t10.U_ApQcLine=t11.LineId
                         inner join dbo.OITM t12 on t12.ItemCode =t10.U_ItemCode
                         inner join [dbo].[@M0321] t21 on t21.DocEntry=t11.U_BsEntry and t21.LineId=t11.U_BsLine and t11.U_BsType=t21.Object 
-                        inner join [dbo].[@M0120] t22 on t22.DocEntry=t21.U_WoEntry
-                        where t10.DocEntry=" & liDocEntry.ToString
+                        inner join [dbo].[@M0120] t22 on t22.DocEntry=t21.U_WoEntry"
                 ElseIf lsSourType = "M0360" Then
-                    lsSql = "select  t12.InvntryUom,t11.U_PcsCode,t11.U_PcsDesp,t11.U_PcsNo,t21.U_WoEntry,t21.U_WoNum ,t22.U_BOMVer,t22.U_BOMVerN 
-                        from [@Q0110]　t10 
+                    lsSql = RecordDeclare() & "select  t12.InvntryUom,t11.U_PcsCode,t11.U_PcsDesp,t11.U_PcsNo,t21.U_WoEntry,t21.U_WoNum ,t22.U_BOMVer,t22.U_BOMVerN 
+                        from (select @ApQcEntry U_ApQcEntry, @ApQcLine U_ApQcLine, @ItemCode U_ItemCode) t10
                         inner join [dbo].[@Q0101] t11 on t10.U_ApQcEntry=t11.DocEntry and t10.U_ApQcLine=t11.LineId
                         inner join dbo.OITM t12 on t12.ItemCode =t10.U_ItemCode
                         inner join [dbo].[@M0361] t21 on t21.DocEntry=t11.U_BsEntry and t21.LineId=t11.U_BsLine and t11.U_BsType=t21.Object 
-                        inner join [dbo].[@M0120] t22 on t22.DocEntry=t21.U_WoEntry
-                        where t10.DocEntry=" & liDocEntry.ToString
+                        inner join [dbo].[@M0120] t22 on t22.DocEntry=t21.U_WoEntry"
                 ElseIf lsSourType = "M0340" Then
-                    lsSql = "select  t12.InvntryUom,t11.U_PcsCode,t11.U_PcsDesp,t11.U_PcsNo,t21.U_WoEntry,t21.U_WoNum ,t22.U_BOMVer,t22.U_BOMVerN 
-                        from [@Q0110]　t10 
+                    lsSql = RecordDeclare() & "select  t12.InvntryUom,t11.U_PcsCode,t11.U_PcsDesp,t11.U_PcsNo,t21.U_WoEntry,t21.U_WoNum ,t22.U_BOMVer,t22.U_BOMVerN 
+                        from (select @ApQcEntry U_ApQcEntry, @ApQcLine U_ApQcLine, @ItemCode U_ItemCode) t10
                         inner join [dbo].[@Q0101] t11 on t10.U_ApQcEntry=t11.DocEntry and t10.U_ApQcLine=t11.LineId
                         inner join dbo.OITM t12 on t12.ItemCode =t10.U_ItemCode
                         inner join [dbo].[@M0341] t21 on t21.DocEntry=t11.U_BsEntry and t21.LineId=t11.U_BsLine and t11.U_BsType=t21.Object 
-                        inner join [dbo].[@M0120] t22 on t22.DocEntry=t21.U_WoEntry
-                        where t10.DocEntry=" & liDocEntry.ToString
+                        inner join [dbo].[@M0120] t22 on t22.DocEntry=t21.U_WoEntry"
                 Else
-                    lsSql = "select  t12.InvntryUom,t11.U_PcsCode,t11.U_PcsDesp,t11.U_PcsNo,'' U_WoEntry,''  U_WoNum,''  U_BOMVer,''  U_BOMVerN  
-                        from [@Q0110]　t10 
+                    lsSql = RecordDeclare() & "select  t12.InvntryUom,t11.U_PcsCode,t11.U_PcsDesp,t11.U_PcsNo,'' U_WoEntry,''  U_WoNum,''  U_BOMVer,''  U_BOMVerN  
+                        from (select @ApQcEntry U_ApQcEntry, @ApQcLine U_ApQcLine, @ItemCode U_ItemCode) t10
                         inner join [dbo].[@Q0101] t11 on t10.U_ApQcEntry=t11.DocEntry and t10.U_ApQcLine=t11.LineId
-                        inner join dbo.OITM t12 on t12.ItemCode =t10.U_ItemCode 
-                        where t10.DocEntry=" & liDocEntry.ToString
+                        inner join dbo.OITM t12 on t12.ItemCode =t10.U_ItemCode"
                 End If
 
                 loDt.ExecuteQuery(lsSql)
@@ -205,10 +205,12 @@ Public Class Q0110
 
         loBsDag = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_First)
         Decimal.TryParse(loBsDag.GetValue("U_DefectQty"), lnQty)
+        Dim liDlEntry As Integer
+        Integer.TryParse(loBsDag.GetValue("U_DlEntry", 0), liDlEntry)
 
-        ' Zero or negative defect quantity returns before any object is created, so there is
-        ' nothing to release.
-        If lnQty <= 0 Then
+        ' Zero or negative defect quantity, or a record already linked to a nonconforming
+        ' document, returns before any object is created, so there is nothing to release.
+        If lnQty <= 0 OrElse liDlEntry > 0 Then
             Return
         End If
 
@@ -249,10 +251,9 @@ Public Class Q0110
             ' The only line is numbered 10.
             loDagGrid.SetValue("U_ItemNo", "10")
             loDagGrid.SetValue("U_Quantity", lnQty.ToString)
-            Dim lsSql As String = "select t11.U_CardCode,t11.U_CardName,t12.InvntryUom from [@Q0110]　t10 
+            Dim lsSql As String = RecordDeclare() & "select t11.U_CardCode,t11.U_CardName,t12.InvntryUom from (select @ApQcEntry U_ApQcEntry, @ApQcLine U_ApQcLine, @ItemCode U_ItemCode) t10
                                 inner join [dbo].[@Q0101] t11 on t10.U_ApQcEntry=t11.DocEntry and t10.U_ApQcLine=t11.LineId
-                                inner join dbo.OITM t12 on t12.ItemCode =t10.U_ItemCode
-                                where t10.DocEntry= " & liDocEntry.ToString
+                                inner join dbo.OITM t12 on t12.ItemCode =t10.U_ItemCode"
 
             loDt.ExecuteQuery(lsSql)
             If loDt.Rows.Count > 0 Then
@@ -332,7 +333,8 @@ Public Class Q0110
                 If liTskEntry <= 0 AndAlso liPcsNo > 0 Then
                     lsPSDate = loQcDagGrid1.GetValue("U_PSDate", i)
                     ' A new Q0140 object is created for each qualifying row, so the header and
-                    ' lines start empty for every task.
+                    ' lines start empty for every task; the previous row's object is released.
+                    If Not loTskBs Is Nothing Then loTskBs.ReleaseObject()
                     loTskBs = Me.MyBusinessObject.CreateBusinessObject("Q0140")
                     loTskDag = loTskBs.GetDAG(et_ArrayOffset.am_First)
                     loTskDagGrid = loTskBs.GetDAG(et_ArrayOffset.am_Offset12)
@@ -446,6 +448,18 @@ Public Class Q0110
             End If
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Declares this record's request entry, request line and item for the queries above, which
+    ''' read them from the record itself: before an add it is not in [@Q0110] yet.
+    ''' </summary>
+    Private Function RecordDeclare() As String
+        Dim loDag As DataAccessGate = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_First)
+        Dim liApQcEntry, liApQcLine As Integer
+        Integer.TryParse(loDag.GetValue("U_ApQcEntry", 0), liApQcEntry)
+        Integer.TryParse(loDag.GetValue("U_ApQcLine", 0), liApQcLine)
+        Return String.Format("declare @ApQcEntry int = {0}, @ApQcLine int = {1}, @ItemCode nvarchar(50) = '{2}'", liApQcEntry, liApQcLine, Replace(loDag.GetValue("U_ItemCode", 0), "'", "''")) & vbCrLf
+    End Function
 
     ''' <summary>
     ''' Returns the table registered under lsUid, adding it only when it is absent, so callers share

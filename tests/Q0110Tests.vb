@@ -38,9 +38,13 @@ Public Class Q0110Tests
                       "3|10|3|6|60|B6|BOM 6|40|PC40|step 40|PCS", "4|10|4|||||50|PC50|step 50|PCS"},
                      Rows("select DocEntry, U_LineNo, U_Quantity, U_WoEntry, U_WoNum, U_BOMVer, U_BOMVerN, U_PcsNo, U_PcsCode, U_PcsName, U_Unit from [@Q0211]"))
         Assert.Equal({"1|1|1", "2|2|2", "3|3|3", "4|4|4"}, Rows("select DocEntry, U_DlEntry, U_DlNum from [@Q0110]"))
-        ' No defect quantity, no document.
+        ' No defect quantity, or a record already linked, no document.
         Assert.Equal(0, Save("{'object':'Q0110','action':'update','key':'1','dags':{'1':[{'U_UpType':'2','U_DefectQty':'0'}]}}"))
+        Assert.Equal(0, Save("{'object':'Q0110','action':'update','key':'2','dags':{'1':[{'U_UpType':'2','U_DefectQty':'5'}]}}"))
         Assert.Equal(4, Rows("select * from [@Q0210]").Count)
+        ' A record added with type 2 reads its request line before it is saved.
+        Assert.Equal(0, Save("{'object':'Q0110','action':'add','dags':{'1':[{'U_ApQcEntry':'1','U_ApQcLine':'1','U_ItemCode':'I1','U_BsType':'M0320','U_UpType':'2','U_DefectQty':'7'}]}}"))
+        Assert.Equal("5|7|3|B3|20|PCS", Value("select DocEntry, U_Quantity, U_WoEntry, U_BOMVer, U_PcsNo, U_Unit from [@Q0211] where DocEntry = 5"))
     End Sub
 
     <Fact>
@@ -52,5 +56,7 @@ Public Class Q0110Tests
         Assert.Equal("1|2|B3150|Q0110|1", Value("select DocEntry, U_DocType, U_SourType, U_BsType, U_BsEntry from [@Q0210]"))
         Assert.Equal({"1|I1|10|3|PCS|V1|Vendor 1"}, Rows("select DocEntry, U_ItemCode, U_ItemNo, U_Quantity, U_Unit, U_CardCode, U_CardName from [@Q0214]"))
         Assert.Equal("1|1", Value("select U_DlEntry, U_DlNum from [@Q0110]"))
+        Assert.Equal(0, Save("{'object':'Q0110','action':'update','key':'1','dags':{'1':[{'U_UpType':'2','U_DefectQty':'3'}]}}"))
+        Assert.Equal(1, Rows("select * from [@Q0210]").Count)
     End Sub
 End Class
