@@ -154,7 +154,9 @@ Public Class Q0120
                     loDAGQcDtl.GetValue("U_Created") <> "Y" AndAlso
                     loDAGQcDtl.GetValue("U_Confirmed") = "Y" AndAlso
                     lnPassQty + lnDefectQty > 0 Then
-                    ' A fresh Q0110 object is created for each eligible line.
+                    ' A fresh Q0110 object is created for each eligible line, once the previous
+                    ' line's object is released.
+                    If Not loBOQc Is Nothing Then loBOQc.ReleaseObject()
                     loBOQc = MyBusinessObject.CreateBusinessObject("Q0110")
                     loDAGQc = loBOQc.GetDAG(et_ArrayOffset.Main)
                     loDAGKeepSamp = loBOQc.GetDAG(et_ArrayOffset.StartAt + 11)
@@ -175,7 +177,7 @@ Public Class Q0120
                     loDAGQc.SetValue("U_DocDate", loDAGMain.GetValue("U_DocDate", 0))
                     loDAGQc.SetValue("U_CheckDate", loDAGMain.GetValue("U_CheckDate", 0))
                     loDAGQc.SetValue("U_BPLId", loDAGMain.GetValue("U_BPLId", 0))
-                    loDAGQc.SetValue("U_Checker", loDAGQcDtl.GetValue("U_Checker", 0))
+                    loDAGQc.SetValue("U_Checker", loDAGQcDtl.GetValue("U_Checker"))
                     loDAGQc.SetValue("U_BsType", loDAGQcDtl.GetValue("U_BsType"))
                     loDAGQc.SetValue("U_BsEntry", loDAGQcDtl.GetValue("U_BsEntry"))
                     loDAGQc.SetValue("U_BsNum", loDAGQcDtl.GetValue("U_BsNum"))
