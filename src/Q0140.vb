@@ -118,6 +118,11 @@ Public Class Q0140 : Inherits UDOExt
                 loQcMtxDao.SetValue("U_Dstructive", loMtxDao.GetValue("U_Dstructive"), liRow)
                 loQcMtxDao.SetValue("U_CreateDoc", "Y", liRow)
                 liRet = loQcBo.Update(True)
+                ' A refused record update cancels the task save with its code.
+                If liRet <> 0 Then
+                    BubbleEvent = False
+                    ErrorID = liRet
+                End If
             End If
 
         Catch ex As Exception

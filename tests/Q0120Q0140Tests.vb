@@ -23,10 +23,12 @@ Public Class Q0120Q0140Tests
         Assert.Equal({"1|S1|12.5|2"}, Rows("select LineId, U_SamplName, U_SamplRate, U_Level from [@Q0117]"))
         Assert.Equal({"1|1|1|Y", "2|||", "3|||"}, Rows("select LineId, U_QcEntry, U_QcNum, U_Created from [@Q0121]"))
         Assert.Equal("0", Value("select U_UpType from [@Q0120]"))
-        ' A batch whose every line gets its record is closed.
-        Assert.Equal(0, Save("{'object':'Q0120','action':'add','dags':{'12':[{'LineId':'1','U_ApQcEntry':'5','U_ItemCode':'I1','U_ApQcQty':'3','U_PassQty':'3','U_Confirmed':'Y'}]}}"))
+        ' A batch whose every line gets its record is closed; each record has its line's checker.
+        Assert.Equal(0, Save("{'object':'Q0120','action':'add','dags':{'12':[{'LineId':'1','U_ApQcEntry':'5','U_ItemCode':'I1','U_ApQcQty':'3','U_PassQty':'3','U_Confirmed':'Y','U_Checker':'ann'},
+            {'LineId':'2','U_ApQcEntry':'5','U_ItemCode':'I2','U_ApQcQty':'1','U_PassQty':'1','U_Confirmed':'Y','U_Checker':'bob'}]}}"))
         Assert.Equal(0, Save("{'object':'Q0120','action':'update','key':'2','dags':{'1':[{'U_UpType':'1'}]}}"))
         Assert.Equal({"1|", "2|C"}, Rows("select DocEntry, ifnull(Status, '') from [@Q0120]"))
+        Assert.Equal({"2|I1|ann", "3|I2|bob"}, Rows("select DocEntry, U_ItemCode, U_Checker from [@Q0110] where DocEntry > 1"))
     End Sub
 
     ''' <summary>A record with sampling lines, and one task pointing at it; returns the task's update result.</summary>
@@ -47,6 +49,11 @@ Public Class Q0120Q0140Tests
                      Rows("select LineId || ifnull('|' || U_SamplPlan || '|' || U_SamplName || '|' || U_SamplType || '|' || U_SamplRate || '|' || U_SamplQty || '|' || U_Dstructive || '|' || U_CreateDoc, '') from [@Q0117] where Object = 'Q0110'"))
         Assert.Equal("2|3|" & Date.Today.ToString("yyyyMMdd"), Value("select U_UpType, U_BPLId, U_CheckDate from [@Q0110]"))
         Assert.Equal("", Value("select U_UpType from [@Q0140]"))
+        ' A record update that the database refuses cancels the task save.
+        Sql("create trigger lock_q0110 before delete on [@Q0110] begin select raise(abort, 'locked'); end")
+        Assert.Equal(-1, UpdateTask("{'U_Level':'1','U_SamplPlan':'L1'}"))
+        Assert.Equal(4, Rows("select * from [@Q0117] where Object = 'Q0110'").Count)
+        Assert.Equal("SPX", Value("select U_SamplPlan from [@Q0117] where Object = 'Q0140'"))
     End Sub
 
     <Fact>
