@@ -438,24 +438,25 @@ Public Class Q0130
                         Next
                     End If
                     strSqlQuery += "INSERT INTO @table (LineId, PoEntry, PoLine, Quantity) VALUES (" + _
-                        System.Convert.ToString(iPreRowIndex + 1) + ", '" + Replace(strBaseEntry, "'", "''") + "','" + Replace(strBaseLineNum, "'", "''") + "', " + System.Convert.ToString(dLineOpenQty) + ")" + vbCrLf
+                        System.Convert.ToString(iPreRowIndex + 1) + ", '" + Replace(strBaseEntry, "'", "''") + "','" + Replace(strBaseLineNum, "'", "''") + "', " + dLineOpenQty.ToString(CultureInfo.InvariantCulture) + ")" + vbCrLf
                 End If
             Next
 
             strSqlQuery += "SELECT t12.LineId, t11.ItemCode,t11.PriceBefDi, t11.PriceAfVAT, t12.Quantity, t11.DiscPrcnt, t10.DiscPrcnt," + vbCrLf + _
                            vbTab + "                  (10000 - (100 - t10.DiscPrcnt) * (100 - t11.DiscPrcnt)) / 100 LineDisc," + vbCrLf + _
-                           vbTab + "                  (100 - t10.DiscPrcnt) * (100 - t11.DiscPrcnt) * round(t11.PriceBefDi * t12.Quantity,2)* ( 100 + t13.Rate) / 1000000 LineTotal" + vbCrLf + _
+                           vbTab + "                  (100 - t10.DiscPrcnt) * (100 - t11.DiscPrcnt) * round(t11.PriceBefDi * t12.Quantity,2)* ( 100 + isnull(t13.Rate, 0)) / 1000000 LineTotal" + vbCrLf + _
                            "                      FROM OPOR t10 INNER JOIN POR1 t11 on t10.DocEntry = t11.DocEntry" + vbCrLf + _
                            "                      INNER JOIN @table t12 ON t12.PoEntry = t11.DocEntry AND t12.PoLine = t11.LineNum" + vbCrLf + _
-                           "                      INNER JOIN OVTG t13 ON t13.Code = t11.VatGroup" + vbCrLf + _
+                           "                      LEFT JOIN OVTG t13 ON t13.Code = t11.VatGroup" + vbCrLf + _
                            "                      ORDER BY t12.LineId"
 
             ' 获取折扣
             ioTempDt.ExecuteQuery(strSqlQuery)
             If ioTempDt.Rows.Count > 0 Then
                 ' Result row j is written to draft row j, so the query must return exactly one row
-                ' per draft row, in the order the rows were added. ORDER BY t12.LineId keeps that
-                ' order because LineId here is the row position plus one.
+                ' per draft row, in the order the rows were added: a line whose VAT group has no
+                ' OVTG row still returns, at rate 0. ORDER BY t12.LineId keeps that order because
+                ' LineId here is the row position plus one.
                 For j = 0 To ioTempDt.Rows.Count - 1
                     ioTempDt.Rows.Offset = j
                     ioBinRowDag.SetValue("DiscPrcnt", ioTempDt.GetValue("LineDisc"), j)
@@ -588,10 +589,11 @@ Public Class Q0130
             Dim iApQcEntry, iPurRecEntry, iDocEntry As Integer
             Integer.TryParse(MyBusinessObject.GetValue("DocEntry", et_ArrayOffset.OffsetMain, 0), iDocEntry)
             Dim iLineId As Integer
-            Dim strSql As String = "select top 1 t10.LineId, isnull(t10.U_ApQcEntry, 0) U_ApQcEntry, isnull(t10.U_PNDftEntry, 0) U_PNDftEntry" + vbCrLf + _
+            ' The first line with a request or draft that is not cancelled refuses the cancel.
+            Dim strSql As String = "select top 1 t10.LineId, isnull(t11.DocEntry, 0) U_ApQcEntry, isnull(t12.DocEntry, 0) U_PNDftEntry" + vbCrLf + _
                 "                from [@Q0131] t10 left join [@Q0100] t11 on t10.U_ApQcEntry = t11.DocEntry and t11.Canceled = 'N'" + vbCrLf + _
                 "                left join ODRF t12 on t10.U_PNDftEntry = t12.DocEntry and t12.CANCELED = 'N'" + vbCrLf + _
-                "                where t10.DocEntry = " + iDocEntry.ToString
+                "                where t10.DocEntry = " + iDocEntry.ToString + " and (t11.DocEntry is not null or t12.DocEntry is not null)"
             ioTempDt.ExecuteQuery(strSql)
             If ioTempDt.Rows.Count > 0 Then
                 Integer.TryParse(ioTempDt.GetValue("LineId", 0), iLineId)

@@ -20,6 +20,17 @@ Public MustInherit Class JobTest
         Return Program.RunAction(lsJson.Replace("'"c, """"c), DocEntry)
     End Function
 
+    ''' <summary>Runs the actions under the named culture, then restores the current one; returns their results.</summary>
+    Protected Function SaveUnder(ByVal lsCulture As String, ByVal ParamArray laJson() As String) As Integer()
+        Dim loCulture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo(lsCulture)
+        Try
+            Return laJson.Select(Function(j) Save(j)).ToArray()
+        Finally
+            Globalization.CultureInfo.CurrentCulture = loCulture
+        End Try
+    End Function
+
     ''' <summary>The rows of a query, each as its values joined by "|".</summary>
     Protected Function Rows(ByVal lsSql As String) As List(Of String)
         Dim loDt As DataTable = Company.CreateBusinessObject("T").GetDataTable("T")

@@ -48,13 +48,21 @@ Public Class Q0130Tests
                      Rows("select BinAllocSe, LineNum, SnBType, BinAbs, Quantity, ItemCode, WhsCode from DRF19 order by BinAllocSe"))
         Assert.Equal({"1|1|1|0|2", "2|1|1|1|2", "3||||"}, Rows("select LineId, U_PNDftEntry, U_PNDftNum, U_PNDftLine, U_LineSts from [@Q0131]"))
         Assert.Equal("0", Value("select count(*) from pragma_table_info('@Q0130') where name = 'Status'"))
+        ' A fractional quantity under a culture with a decimal comma still gives a draft.
+        Assert.Equal({0, 0}, SaveUnder("de-DE", "{'object':'Q0130','action':'add','dags':{'1':[{'U_CardCode':'V1'}],'12':[{'U_ItemCode':'I1','U_RecQty':'2,5','U_BsEntry':'5','U_BsLine':'0'}]}}",
+                                       "{'object':'Q0130','action':'update','key':'2','dags':{'1':[{'U_UpType':'2'}]}}"))
+        Assert.Equal("2|6,36", Value("select DocEntry, DocTotal from ODRF where DocEntry = 2"))
     End Sub
 
     <Fact>
     Public Sub Job2_HeaderClosesOnceEveryLineHasADraft()
+        ' PO line 1's VAT group has no rate: its draft row still gets its own discount, at no VAT.
+        Sql("update POR1 set VatGroup = 'J0' where LineNum = 1")
         AddPreReceipt("2")
         Assert.Equal(0, Save("{'object':'Q0130','action':'update','key':'1','dags':{'1':[{'U_UpType':'2'}]}}"))
         Assert.Equal("C", Value("select Status from [@Q0130]"))
+        Assert.Equal({"0|10", "1|28", "2|10"}, Rows("select LineNum, DiscPrcnt from DRF1"))
+        Assert.Equal("39.83", Value("select DocTotal from ODRF"))
         Assert.Equal(3, Rows("select * from DRF1").Count)
         Assert.Equal({"0|2|S1|1|4"}, Rows("select LineNum, DocLineNum, DistNumber, Quantity, SysNumber from [@10000056]"))
     End Sub
@@ -79,6 +87,13 @@ Public Class Q0130Tests
         Assert.Equal("E Q01300001 行1 已经生成采购收货草稿，不能取消", Messages.Last())
         AddPreReceipt()
         Assert.Equal(0, Save("{'object':'Q0130','action':'cancel','key':'3'}"))
-        Assert.Equal({"1|", "2|", "3|Y"}, Rows("select DocEntry, Canceled from [@Q0130]"))
+        ' A request on a later line refuses it as well; a cancelled request no longer does.
+        Assert.Equal(0, Save("{'object':'Q0130','action':'add','dags':{'12':[{'U_ItemCode':'I1','U_QC':'N'},{'U_ItemCode':'I2','U_QC':'Y','U_PreRecQty':'1'}]}}"))
+        Assert.Equal(0, Save("{'object':'Q0130','action':'update','key':'4','dags':{'1':[{'U_UpType':'1'}]}}"))
+        Assert.Equal(-10, Save("{'object':'Q0130','action':'cancel','key':'4'}"))
+        Assert.Equal("E Q01300001 行2 已经生成报检单，不能取消", Messages.Last())
+        Assert.Equal(0, Save("{'object':'Q0100','action':'cancel','key':'1'}"))
+        Assert.Equal(0, Save("{'object':'Q0130','action':'cancel','key':'1'}"))
+        Assert.Equal({"1|Y", "2|", "3|Y", "4|"}, Rows("select DocEntry, Canceled from [@Q0130] order by DocEntry"))
     End Sub
 End Class
