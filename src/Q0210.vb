@@ -494,7 +494,7 @@ Public Class Q0210
             ' The parameters are item code, item version ("0" when empty), quantity (1 when not
             ' above 0), an empty string, 0 and 0. A quantity of 0 therefore explodes the bill for
             ' 1 unit.
-            lsSql = String.Format("exec M0_GetItemDetailForWorkOrder '{0}', '{1}', {2}, '{3}', {4}, {5}", SqlText(lsItemCode), IIf(String.IsNullOrEmpty(lsItemVer), "0", SqlText(lsItemVer)), IIf(ldQty <= 0, 1, ldQty).ToString(), "", "0", "0")
+            lsSql = String.Format("exec M0_GetItemDetailForWorkOrder '{0}', '{1}', {2}, '{3}', {4}, {5}", SqlText(lsItemCode), IIf(String.IsNullOrEmpty(lsItemVer), "0", SqlText(lsItemVer)), Convert.ToString(IIf(ldQty <= 0, 1, ldQty), Globalization.CultureInfo.InvariantCulture), "", "0", "0")
             loDT.ExecuteQuery(lsSql)
             ' Item lines are filled only when the first result row has an item code. They are
             ' numbered 1..n here rather than taken from the result.
@@ -552,7 +552,7 @@ Public Class Q0210
             ' Routing steps are loaded only when the source work order has a route code. Otherwise
             ' the step table stays empty.
             If Not String.IsNullOrEmpty(lsRoutCode) Then
-                lsSql = String.Format("M0_GetPcsDetailForWorkOrder '{0}', '{1}', {2}", SqlText(lsRoutCode), SqlText(lsRoutVer), IIf(ldQty <= 0, 1, ldQty).ToString())
+                lsSql = String.Format("M0_GetPcsDetailForWorkOrder '{0}', '{1}', {2}", SqlText(lsRoutCode), SqlText(lsRoutVer), Convert.ToString(IIf(ldQty <= 0, 1, ldQty), Globalization.CultureInfo.InvariantCulture))
                 loDT.ExecuteQuery(lsSql)
                 If loDT.Rows.Count > 0 AndAlso Not String.IsNullOrEmpty(loDT.GetValue("U_PcsCode", 0)) Then
                     For i = 0 To loDT.Rows.Count - 1

@@ -60,6 +60,10 @@ Public Class Q0210Tests
                      Rows("select LineId, U_RouteCode, U_RouteVer, U_PcsNo, U_PcsCode, U_WIPQty, U_WorkShop, U_CpType, U_CpQty, ifnull(U_PreLineIds, ''), ifnull(U_NxtLineIds, '') from [@M0122] where DocEntry = 4"))
         Assert.Equal({"1|4|4", "2||", "3||", "4||"}, Rows("select LineId, ifnull(U_NewEntry, ''), ifnull(U_NewNum, '') from [@Q0211]"))
         Assert.Equal("Y", Value("select U_IsCreateRe from [@Q0210]"))
+        ' A fractional quantity under a culture with a decimal comma explodes the bill for that quantity.
+        Assert.Equal({0, 0}, SaveUnder("de-DE", "{'object':'Q0210','action':'add','dags':{'12':[{'U_WoEntry':'3','U_Quantity':'1,5','U_DealType':'R'}]}}",
+                                       "{'object':'Q0210','action':'update','key':'2','dags':{'1':[{'U_UpType':'2'}]}}"))
+        Assert.Equal({"C1|3", "C2|0,75"}, Rows("select U_ItemCode, U_Quantity from [@M0121] where DocEntry = 5"))
     End Sub
 
     <Fact>
