@@ -94,10 +94,10 @@ Public Class Q0E100 : Inherits UDOExt
                         loApQcMtxDao.SetValue("U_ItemVer", loMtxDao.GetValue("U_ItemVer"))
                         loApQcMtxDao.SetValue("U_Spec", loMtxDao.GetValue("U_Spec"))
 
-                        ' CDbl throws on empty or non-numeric text, which cancels the save
-                        ' through the handler. A positive self-check quantity wins: self-check
-                        ' 0 and pass 12 gives an ordered and open quantity of 12.
-                        If CDbl(loMtxDao.GetValue("U_SQCPassQty")) > 0 Then
+                        ' The quantity follows U_SQC, as in CanCreateApQc: with "Y" it is the
+                        ' self-check pass quantity, otherwise the pass quantity, so self-check 4
+                        ' and pass 12 without U_SQC gives an ordered and open quantity of 12.
+                        If loMtxDao.GetValue("U_SQC") = "Y" Then
                             loApQcMtxDao.SetValue("U_ApQcQty", loMtxDao.GetValue("U_SQCPassQty"))
                             ' The open quantity starts equal to the ordered quantity.
                             loApQcMtxDao.SetValue("U_OpenQcQty", loMtxDao.GetValue("U_SQCPassQty"))
@@ -285,7 +285,8 @@ Public Class Q0E100 : Inherits UDOExt
                 End If
 
                 ' A new Q0140 object is created for every line, so header fields never carry
-                ' over from the previous line.
+                ' over from the previous line; the previous line's object is released.
+                If loQcBo IsNot Nothing Then loQcBo.ReleaseObject()
                 loQcBo = MyBusinessObject.CreateBusinessObject("Q0140")
                 Dim loQcDao As DataAccessGate = loQcBo.GetDAG(1)
                 Dim loQcMtxDao As DataAccessGate = loQcBo.GetDAG(12)

@@ -86,8 +86,8 @@ Public Class Q0E110
                 BubbleEvent = False
                 ErrorID = liResult
             Else
-                ' The message shows the source DocEntry.
-                Message("B4040", "成功创建报检单：" & lsDocEntry, Nothing, 83)
+                ' The message shows the new inspection document's DocNum.
+                Message("B4040", "成功创建报检单：" & dagApQcH.GetValue("DocNum", 0), Nothing, 83)
             End If
         Catch ex As Exception
             Throw ex
