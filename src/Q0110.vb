@@ -81,7 +81,7 @@ Public Class Q0110
 
             ' A missing or unparsable defect quantity parses to 0, and a record already linked to a
             ' nonconforming document has U_DlEntry, so no document is created; the business object
-            ' and data table from 64 and 65 are still released in Finally.
+            ' and data table created above are still released in Finally.
             If lnQty > 0 AndAlso liDlEntry <= 0 Then
                 '标头信息
                 loDag = loBo.GetDAG(et_ArrayOffset.am_First)
@@ -263,7 +263,7 @@ Public Class Q0110
 
             End If
 
-            ' Same success check and write-back as at 144.
+            ' Same success check and write-back as in CreateZ23DocType_1.
             ErrorID = loBo.Add(True)
             If ErrorID = 0 Then
                 Dim liQcDocEntry, liQcDocNum As Integer
@@ -328,7 +328,7 @@ Public Class Q0110
                 Integer.TryParse(loQcDagGrid1.GetValue("U_PcsNo", i), liPcsNo)
                 Integer.TryParse(loQcDagGrid1.GetValue("U_TskEntry", i), liTskEntry)
                 ' Only process rows that have a step number and no linked task get a task
-                ' document, so running this again on update skips rows already written back at 384
+                ' document, so running this again on update skips rows already written back below
                 ' and creates no duplicates.
                 If liTskEntry <= 0 AndAlso liPcsNo > 0 Then
                     lsPSDate = loQcDagGrid1.GetValue("U_PSDate", i)
@@ -429,7 +429,7 @@ Public Class Q0110
                         Return
                     Else
                         ' Writing the new task's DocEntry and DocNum onto row i is what makes the
-                        ' check at 299 skip this row next time; it is written during the
+                        ' check above skip this row next time; it is written during the
                         ' before-action, so it is saved with this record.
                         loQcDagGrid1.SetValue("U_TskEntry", loTskDag.GetValue("DocEntry", 0), i)
                         loQcDagGrid1.SetValue("U_TskNum", loTskDag.GetValue("DocNum", 0), i)
