@@ -71,7 +71,6 @@ Public Class Q0140 : Inherits UDOExt
                 ' [U_Level]=3 and [U_PcsNo]=20 and [U_CharCode]="C1" and [U_SamplEntry]=0. The
                 ' level is inserted unquoted, so it must be numeric text.
                 Dim lsSelect As String = "[U_Level]=" + lsLevel
-                Dim lsPcsNo As String
                 Dim liPcsNo As Integer
                 Dim lsCharCode As String
                 ' For level "1", liPcsNo stays 0 and a new line gets step "0".

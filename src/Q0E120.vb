@@ -81,7 +81,6 @@ Public Class Q0E120
 
         Dim lsUom As String
         Dim ldQty As Double
-        Dim liChrg As Integer
 
         Dim lsCardCode As String
         Dim lsCardName As String
@@ -89,16 +88,10 @@ Public Class Q0E120
         Dim liApQcEntry As Integer
         Dim liLine As Integer
 
-        Dim ldPdnQty As Double
         Dim lsQcFlag As String
-
-        Dim blCont As Boolean
-
 
         Try
             SqlItm = MyBusinessObject.GetDataTable("Q0_Sql")
-            '不创建维修领料
-            blCont = False
             ' get dag - header, row, etc.
             Dim dagHeader As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
             Dim dagRow As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Detail)

@@ -53,7 +53,6 @@ Public Class Q0E130
         Dim lsDistNum As String
 
         Dim ldQty As Double
-        Dim liChrg As Integer
 
         Dim lsCardCode As String
         Dim lsCardName As String
@@ -62,14 +61,9 @@ Public Class Q0E130
         Dim liLine As Integer
         Dim lsQcFlag As String
 
-        Dim blCont As Boolean
-
-
         Try
             SqlItm = MyBusinessObject.GetDataTable("Q0_Sql")
 
-            '不创建维修领料
-            blCont = False
             ' get dag - header, row, etc.
             Dim dagHeader As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
             Dim dagRow As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Detail)
