@@ -17,7 +17,7 @@ Public Class Q0140 : Inherits UDOExt
     ''' </summary>
     Private Sub Q0140_OnUpdate(ByVal BeforeAction As Boolean, ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer) Handles MyBase.OnUpdate
         If BeforeAction Then
-            Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(1)
+            Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.et_AO_Head)
             Dim lsUpType As String = loDao.GetValue("U_UpType", 0)
 
             Try
@@ -46,19 +46,19 @@ Public Class Q0140 : Inherits UDOExt
         Dim loQcBo As BusinessObject = MyBusinessObject.CreateBusinessObject("Q0110")
 
         Try
-            Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(1)
+            Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.et_AO_Head)
             ' Only row 0 of the task's sampling data supplies level, step and characteristic.
-            Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG("Q0110", 18)
+            Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG("Q0110", et_ArrayOffset.et_AO_QcSamphLins)
 
             Dim liQcEntry As Integer
             Int32.TryParse(loDao.GetValue("U_QcEntry", 0), liQcEntry)
             ' An empty or non-numeric U_QcEntry becomes key "0".
-            Dim liRet As Integer = loQcBo.GetByKey(liQcEntry.ToString, 1)
+            Dim liRet As Integer = loQcBo.GetByKey(liQcEntry.ToString, et_ArrayOffset.et_AO_Head)
 
             ' Any other result skips the update without cancelling the task save.
             If liRet = 0 OrElse liRet = -1025 Then
-                Dim loQcDao As DataAccessGate = loQcBo.GetDAG(1)
-                Dim loQcMtxDao As DataAccessGate = loQcBo.GetDAG(18)
+                Dim loQcDao As DataAccessGate = loQcBo.GetDAG(et_ArrayOffset.et_AO_Head)
+                Dim loQcMtxDao As DataAccessGate = loQcBo.GetDAG(et_ArrayOffset.et_AO_QcSamphLins)
                 loQcDao.SetValue("U_UpType", "2", 0)
                 If String.IsNullOrEmpty(loQcDao.GetValue("U_CheckDate", 0)) Then
                     loQcDao.SetValue("U_CheckDate", Today.ToString("yyyyMMdd"), 0)

@@ -155,8 +155,8 @@ Public Class Q0210
         Try
             ' The source document's DocEntry and DocNum are stored on the new header as its
             ' back-reference, with U_BsType "Q0210".
-            Integer.TryParse(Me.MyBusinessObject.GetValue("DocEntry", 1, 0), liBsEntry)
-            Integer.TryParse(Me.MyBusinessObject.GetValue("DocNum", 1, 0), liBsNum)
+            Integer.TryParse(Me.MyBusinessObject.GetValue("DocEntry", et_ArrayOffset.mc_ill_First, 0), liBsEntry)
+            Integer.TryParse(Me.MyBusinessObject.GetValue("DocNum", et_ArrayOffset.mc_ill_First, 0), liBsNum)
             Dim poDagHead As DataAccessGate = loBo.GetDAG(et_ArrayOffset.mc_ill_First)
             '从行获取供应商
             poDagHead.SetValue("U_CardCode", loDagLine.GetValue("U_CardCode", loOffsetList(0)))
@@ -296,9 +296,9 @@ Public Class Q0210
         ' first.
         Dim loLineLotDag As DataAccessGate = Me.MyBusinessObject.GetDAG(et_ArrayOffset.mc_ill_Sixteen)
         Try
-            Integer.TryParse(Me.MyBusinessObject.GetValue("DocEntry", 1, 0), lsBsEntry)
-            Integer.TryParse(Me.MyBusinessObject.GetValue("DocNum", 1, 0), lsBsNum)
-            Integer.TryParse(Me.MyBusinessObject.GetValue("U_BPLId", 1, 0), liBPLId)
+            Integer.TryParse(Me.MyBusinessObject.GetValue("DocEntry", et_ArrayOffset.mc_ill_First, 0), lsBsEntry)
+            Integer.TryParse(Me.MyBusinessObject.GetValue("DocNum", et_ArrayOffset.mc_ill_First, 0), lsBsNum)
+            Integer.TryParse(Me.MyBusinessObject.GetValue("U_BPLId", et_ArrayOffset.mc_ill_First, 0), liBPLId)
             Dim poDagHead As DataAccessGate = loBo.GetDAG(et_ArrayOffset.mc_ill_First)
             '采购退货申请行
             Dim loLineDag As DataAccessGate = loBo.GetDAG(et_ArrayOffset.mc_ill_Twelve)

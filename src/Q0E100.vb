@@ -15,7 +15,7 @@ Public Class Q0E100 : Inherits UDOExt
     ''' </summary>
     Private Sub Q0E100_OnUpdate(ByVal BeforeAction As Boolean, ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer) Handles MyBase.OnUpdate
         If BeforeAction Then
-            Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(1)
+            Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
 
             Try
                 Dim lsUpType As String = loDao.GetValue("U_UpType", 0)
@@ -47,12 +47,12 @@ Public Class Q0E100 : Inherits UDOExt
     ''' </summary>
     Private Sub CreateApQcOrder(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer)
         '创建应质检单
-        Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(1)
-        Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(12)
+        Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
+        Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Detail)
 
         Dim loApQcBo As BusinessObject = MyBusinessObject.CreateBusinessObject("Q0100")
-        Dim loApQcDao As DataAccessGate = loApQcBo.GetDAG(1)
-        Dim loApQcMtxDao As DataAccessGate = loApQcBo.GetDAG(12)
+        Dim loApQcDao As DataAccessGate = loApQcBo.GetDAG(et_ArrayOffset.Header)
+        Dim loApQcMtxDao As DataAccessGate = loApQcBo.GetDAG(et_ArrayOffset.Detail)
 
         ' Shared "M0_Sql" table, overwritten by each workshop query in the loop.
         Dim loTmpDt As DataTable = GetDataTable("M0_Sql")
@@ -169,8 +169,8 @@ Public Class Q0E100 : Inherits UDOExt
     ''' the current offset does not matter.
     ''' </summary>
     Private Function CanCreateApQc(ByRef liRow As Integer) As String
-        Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(1)
-        Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(12)
+        Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
+        Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Detail)
 
         Dim lsNeedQc As String = loMtxDao.GetValue("U_Qc", liRow)
 
@@ -255,8 +255,8 @@ Public Class Q0E100 : Inherits UDOExt
     ''' </summary>
     Private Sub CreateQcTaskDoc(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer)
         '质检作业单
-        Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(1)
-        Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(12)
+        Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
+        Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Detail)
         Dim loQcBo As BusinessObject = Nothing
         Dim loTmpDt As DataTable = GetDataTable("Q0_Sql")
 
@@ -288,8 +288,8 @@ Public Class Q0E100 : Inherits UDOExt
                 ' over from the previous line; the previous line's object is released.
                 If loQcBo IsNot Nothing Then loQcBo.ReleaseObject()
                 loQcBo = MyBusinessObject.CreateBusinessObject("Q0140")
-                Dim loQcDao As DataAccessGate = loQcBo.GetDAG(1)
-                Dim loQcMtxDao As DataAccessGate = loQcBo.GetDAG(12)
+                Dim loQcDao As DataAccessGate = loQcBo.GetDAG(et_ArrayOffset.Header)
+                Dim loQcMtxDao As DataAccessGate = loQcBo.GetDAG(et_ArrayOffset.Detail)
 
                 lsRoute = loMtxDao.GetValue("U_RouteCode", liRow)
                 lsVersion = loMtxDao.GetValue("U_RouteVer", liRow)
@@ -408,7 +408,7 @@ Public Class Q0E100 : Inherits UDOExt
                     loMtxDao.SetValue("U_Q0_QcTskCreated", "Y", liRow)
                     loMtxDao.SetValue("U_Q0_CrQcTsk", "N", liRow)
                     ' DocNum is read after Add.
-                    Message("Q0E100", "创建质检作业单成功，单号：" + loQcDao.GetValue("DocNum", 0), Nothing, CType(83, et_WarningLevel))
+                    Message("Q0E100", "创建质检作业单成功，单号：" + loQcDao.GetValue("DocNum", 0), Nothing, et_WarningLevel.et_WL_Success)
                 Else
                     ' One failed Add cancels the whole feedback save and leaves the remaining
                     ' lines unprocessed.
@@ -431,8 +431,8 @@ Public Class Q0E100 : Inherits UDOExt
     ''' naming its LineId.
     ''' </summary>
     Private Function CheckQcTaskDoc(ByVal liOffset As Integer) As String
-        Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(1)
-        Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(12)
+        Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
+        Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Detail)
 
         Dim lsNeedQc As String = loMtxDao.GetValue("U_Qc", liOffset)
         Dim lsSQC As String = loMtxDao.GetValue("U_SQC", liOffset)

@@ -87,7 +87,7 @@ Public Class Q0E110
                 ErrorID = liResult
             Else
                 ' The message shows the new inspection document's DocNum.
-                Message("B4040", "成功创建报检单：" & dagApQcH.GetValue("DocNum", 0), Nothing, 83)
+                Message("B4040", "成功创建报检单：" & dagApQcH.GetValue("DocNum", 0), Nothing, et_WarningLevel.et_WL_Success)
             End If
         Catch ex As Exception
             Throw ex

@@ -237,7 +237,7 @@ Public Class Q0E120
 
             End If
         Catch ex As Exception
-            MyBusinessObject.Message("Q0E120", ex.ToString, Nothing, 69)
+            MyBusinessObject.Message("Q0E120", ex.ToString, Nothing, et_WarningLevel.et_WL_Error)
             BubbleEvent = False
             ErrorID = -10
         Finally
