@@ -168,7 +168,7 @@ Public Class Q0E100 : Inherits UDOExt
     ''' quantity and passes the stock-in rules below. Values are read by explicit row index, so
     ''' the current offset does not matter.
     ''' </summary>
-    Private Function CanCreateApQc(ByRef liRow As Integer) As String
+    Private Function CanCreateApQc(ByRef liRow As Integer) As Boolean
         Dim loDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Header)
         Dim loMtxDao As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.Detail)
 
