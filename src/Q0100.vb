@@ -47,11 +47,7 @@ Public Class Q0100
                 ErrorID = -10
                 SetError("Q0100001", "报检明细不能为空！", Nothing, Nothing)
                 Exit Sub
-            Else
-
             End If
-        Else
-
         End If
     End Sub
 
@@ -76,8 +72,6 @@ Public Class Q0100
                 SetError("Q0100001", ex.Message, Nothing, Nothing)
                 Exit Sub
             End Try
-        Else
-
         End If
     End Sub
 
@@ -90,7 +84,7 @@ Public Class Q0100
         Dim ret As Integer
         Dim dag_Head As DataAccessGate = Me.MyBusinessObject.GetDAG(et_ArrayOffset.et_AO_Head)
         Dim dag_ApQcOrigion As DataAccessGate = Me.MyBusinessObject.GetDAG(et_ArrayOffset.et_AO_ApQcOrigion)
-        Dim sCmp As BusinessObject = Nothing
+        Dim oQcDoc As BusinessObject = Nothing
         ' One shared DataTable serves every query. It is cleared after each use so rows from an
         ' earlier query cannot be read as rows of the next one.
         Dim DataTable As DataTable = GetDataTable("Q0_Sql")
@@ -108,7 +102,7 @@ Public Class Q0100
             Integer.TryParse(dag_Head.GetValue("U_BPLId", 0), intBPLId)
 
             Dim dag_QcDoc, dag_QcLine_ItmDoc, dag_QcLine_PcsCheck, dag_QcLine_ChrCheck, dag_QcLine_SamphDoc As DataAccessGate
-            Dim strCmpUid As String
+            Dim strQcCode As String
             Dim dQcQty, dCheckUp, dCheckLow, dSamphRate As Decimal
             Dim PcsNo, Level As Integer
             Dim U_ItemCode, U_ItemVer As String
@@ -125,13 +119,13 @@ Public Class Q0100
                 U_ItemVer = dag_ApQcOrigion.GetValue("U_ItemVer")
 
                 ' The previous line's document is released before the next one is created.
-                If sCmp IsNot Nothing Then sCmp.ReleaseObject()
-                sCmp = MyBusinessObject.CreateBusinessObject("Q0110")
-                dag_QcDoc = sCmp.GetDAG(et_ArrayOffset.et_AO_Head)
-                dag_QcLine_ItmDoc = sCmp.GetDAG(et_ArrayOffset.et_AO_QcLines)
-                dag_QcLine_PcsCheck = sCmp.GetDAG(et_ArrayOffset.et_AO_QcPcsLines)
-                dag_QcLine_ChrCheck = sCmp.GetDAG(et_ArrayOffset.et_AO_QcChrLines)
-                dag_QcLine_SamphDoc = sCmp.GetDAG(et_ArrayOffset.et_AO_QcSamphLins)
+                If oQcDoc IsNot Nothing Then oQcDoc.ReleaseObject()
+                oQcDoc = MyBusinessObject.CreateBusinessObject("Q0110")
+                dag_QcDoc = oQcDoc.GetDAG(et_ArrayOffset.et_AO_Head)
+                dag_QcLine_ItmDoc = oQcDoc.GetDAG(et_ArrayOffset.et_AO_QcLines)
+                dag_QcLine_PcsCheck = oQcDoc.GetDAG(et_ArrayOffset.et_AO_QcPcsLines)
+                dag_QcLine_ChrCheck = oQcDoc.GetDAG(et_ArrayOffset.et_AO_QcChrLines)
+                dag_QcLine_SamphDoc = oQcDoc.GetDAG(et_ArrayOffset.et_AO_QcSamphLins)
 
                 ' The child collections are cut to zero rows first, because the loops below append
                 ' by growing the count by one.
@@ -224,21 +218,21 @@ Public Class Q0100
                 ' With no row returned (no '-1' row in @Q0191), the plan fields and the three
                 ' child tables are left empty, yet the document is still added below.
                 If DataTable.Rows.Count > 0 Then
-                    strCmpUid = CStr(DataTable.GetValue("U_QcCode", 0))
+                    strQcCode = CStr(DataTable.GetValue("U_QcCode", 0))
                     dag_QcDoc.SetValue("U_QcPlan", CStr(DataTable.GetValue("U_QcPlan", 0)))
                     dag_QcDoc.SetValue("U_QcVer", CStr(DataTable.GetValue("U_QcVer", 0)))
-                    dag_QcDoc.SetValue("U_QcCode", strCmpUid)
+                    dag_QcDoc.SetValue("U_QcCode", strQcCode)
                     dag_QcDoc.SetValue("U_QcName", CStr(DataTable.GetValue("U_QcName", 0)))
 
                     DataTable.Clear()
                     ' An empty plan code stops the whole run and names the line as intI + 1, e.g.
                     ' intI = 2 gives "第3行". Documents already added for earlier lines stay in
                     ' place.
-                    If Not String.IsNullOrEmpty(strCmpUid) Then
+                    If Not String.IsNullOrEmpty(strQcCode) Then
                         strSql = "select cast(row_number() over (order by t10.U_PcsNo) as int) LineId, t10.U_PcsNo, t10.U_PcsCode, t10.U_WorkCenter, t10.U_PcsDesp, t10.U_IssueTask, 
 	                                t10.U_Sampling, t10.U_Keepsample, t10.U_ChkAll, t10.U_JudgeStd
                                 from [@Q0081] t10
-                                where t10.Code='" & Replace(strCmpUid, "'", "''") & "'"
+                                where t10.Code='" & Replace(strQcCode, "'", "''") & "'"
                         DataTable.ExecuteQuery(strSql)
                         For intJ As Integer = 0 To DataTable.Rows.Count - 1
                             dag_QcLine_PcsCheck.SetRecordsCount(dag_QcLine_PcsCheck.GetRecordsCount() + 1, True)
@@ -263,7 +257,7 @@ Public Class Q0100
                         strSql = "select cast(row_number() over (order by t10.U_PcsNo) as int) LineId, t10.U_PcsNo, t10.U_CharCode, t10.U_CharName, t10.U_Sampling, t10.U_Judge, 
 	                                t10.U_LowLimit, t10.U_UpLimit, t10.U_JudgeStd
                                 from [@Q0082] t10
-                                where t10.Code='" & Replace(strCmpUid, "'", "''") & "'"
+                                where t10.Code='" & Replace(strQcCode, "'", "''") & "'"
                         DataTable.ExecuteQuery(strSql)
                         If DataTable.Rows.Count > 0 Then
                             For intJ As Integer = 0 To DataTable.Rows.Count - 1
@@ -291,7 +285,7 @@ Public Class Q0100
                         strSql = "select cast(row_number() over (order by t10.U_Level, t10.U_PcsNo) as int) LineId, t10.U_SamplName, t10.U_SamplPlan, t10.U_SamplRate, t10.U_SamplType, 
 	                                t10.U_Dstructive, t10.U_Level, t10.U_PcsNo, t10.U_PcsCode, t10.U_PcsDesp, t10.U_CharCode, t10.U_CharName
                                 from [@Q0083] t10
-                                where t10.Code='" & Replace(strCmpUid, "'", "''") & "'"
+                                where t10.Code='" & Replace(strQcCode, "'", "''") & "'"
                         DataTable.ExecuteQuery(strSql)
                         If DataTable.Rows.Count > 0 Then
                             For intJ As Integer = 0 To DataTable.Rows.Count - 1
@@ -326,7 +320,7 @@ Public Class Q0100
 
                 ' A non-zero result from Add is passed on as ErrorID and stops the save. Documents
                 ' added before this one stay in place.
-                ret = sCmp.Add(True)
+                ret = oQcDoc.Add(True)
                 If ret <> 0 Then
                     ErrorID = ret
                     BubbleEvent = False
@@ -347,18 +341,18 @@ Public Class Q0100
 
             ' The head becomes Status "C" only when no U_OpenQcQty value read in this loop is
             ' above 0. A value that does not parse counts as 0.
-            Dim bCmpPlus As Boolean = True
-            Dim dQcQtyPlus As Decimal
+            Dim bAllClosed As Boolean = True
+            Dim dOpenQcQty As Decimal
             For z As Integer = 0 To dag_ApQcOrigion.GetRecordsCount() - 1
-                Decimal.TryParse(dag_ApQcOrigion.GetValue("U_OpenQcQty", z), dQcQtyPlus)
+                Decimal.TryParse(dag_ApQcOrigion.GetValue("U_OpenQcQty", z), dOpenQcQty)
                 ' U_CreateQc is reset to "N" on every line, whether or not a document was created
                 ' for it.
                 dag_ApQcOrigion.SetValue("U_CreateQc", "N", z)
-                If dQcQtyPlus > 0 Then
-                    bCmpPlus = False
+                If dOpenQcQty > 0 Then
+                    bAllClosed = False
                 End If
             Next
-            If bCmpPlus Then
+            If bAllClosed Then
                 dag_Head.SetValue("Status", "C", 0)
             End If
         Catch ex As Exception
@@ -366,8 +360,8 @@ Public Class Q0100
             Throw ex
         Finally
             ' The business object is released on both the success and the error path.
-            If sCmp IsNot Nothing Then
-                sCmp.ReleaseObject()
+            If oQcDoc IsNot Nothing Then
+                oQcDoc.ReleaseObject()
             End If
         End Try
     End Sub
