@@ -116,7 +116,7 @@ Public Class Q0120
         Dim loDAGItmInsp As DataAccessGate = MyBusinessObject.GetDAG(et_ArrayOffset.StartAt + 12)
 
         Dim loDAGQc As DataAccessGate, loDAGKeepSamp As DataAccessGate
-        Dim loDAGChkAll As DataAccessGate, loDAGSamplPlan As DataAccessGate, loDAGSamplDtl As DataAccessGate
+        Dim loDAGPcsCheck As DataAccessGate, loDAGCharCheck As DataAccessGate, loDAGSamplDtl As DataAccessGate
         Dim loBOQc As BusinessObject = Nothing
         ' This single data table is reused for every query, so it is cleared after each one to
         ' keep rows from leaking into the next.
@@ -160,14 +160,14 @@ Public Class Q0120
                     loBOQc = MyBusinessObject.CreateBusinessObject("Q0110")
                     loDAGQc = loBOQc.GetDAG(et_ArrayOffset.Main)
                     loDAGKeepSamp = loBOQc.GetDAG(et_ArrayOffset.StartAt + 11)
-                    loDAGChkAll = loBOQc.GetDAG(et_ArrayOffset.StartAt + 12)
-                    loDAGSamplPlan = loBOQc.GetDAG(et_ArrayOffset.StartAt + 13)
+                    loDAGPcsCheck = loBOQc.GetDAG(et_ArrayOffset.StartAt + 12)
+                    loDAGCharCheck = loBOQc.GetDAG(et_ArrayOffset.StartAt + 13)
                     loDAGSamplDtl = loBOQc.GetDAG(et_ArrayOffset.StartAt + 17)
 
                     ' Child tables start empty so the rows below are the only ones added.
                     loDAGKeepSamp.SetRecordsCount(0, True)
-                    loDAGChkAll.SetRecordsCount(0, True)
-                    loDAGSamplPlan.SetRecordsCount(0, True)
+                    loDAGPcsCheck.SetRecordsCount(0, True)
+                    loDAGCharCheck.SetRecordsCount(0, True)
                     loDAGSamplDtl.SetRecordsCount(0, True)
 
                     lsItemCode = loDAGQcDtl.GetValue("U_ItemCode")
@@ -309,21 +309,21 @@ Public Class Q0120
                                 loDTTemp.Rows.Offset = i
 
                                 ' Each row grows the table by one and moves to the new last row.
-                                loDAGChkAll.SetRecordsCount(loDAGChkAll.GetRecordsCount + 1, True)
-                                loDAGChkAll.Offset = loDAGChkAll.GetRecordsCount - 1
+                                loDAGPcsCheck.SetRecordsCount(loDAGPcsCheck.GetRecordsCount + 1, True)
+                                loDAGPcsCheck.Offset = loDAGPcsCheck.GetRecordsCount - 1
                                 Int32.TryParse(loDTTemp.GetValue("LineId"), liLineId)
                                 Int32.TryParse(loDTTemp.GetValue("U_PcsNo"), liPcsNo)
 
-                                loDAGChkAll.SetValue("LineId", liLineId.ToString)
-                                loDAGChkAll.SetValue("U_PcsNo", liPcsNo.ToString)
-                                loDAGChkAll.SetValue("U_PcsCode", CStr(loDTTemp.GetValue("U_PcsCode")))
-                                loDAGChkAll.SetValue("U_WorkCenter", CStr(loDTTemp.GetValue("U_WorkCenter")))
-                                loDAGChkAll.SetValue("U_PcsDesp", CStr(loDTTemp.GetValue("U_PcsDesp")))
-                                loDAGChkAll.SetValue("U_IssueTask", CStr(loDTTemp.GetValue("U_IssueTask")))
-                                loDAGChkAll.SetValue("U_Sampling", CStr(loDTTemp.GetValue("U_Sampling")))
-                                loDAGChkAll.SetValue("U_Keepsample", CStr(loDTTemp.GetValue("U_Keepsample")))
-                                loDAGChkAll.SetValue("U_ChkAll", CStr(loDTTemp.GetValue("U_ChkAll")))
-                                loDAGChkAll.SetValue("U_JudgeStd", CStr(loDTTemp.GetValue("U_JudgeStd")))
+                                loDAGPcsCheck.SetValue("LineId", liLineId.ToString)
+                                loDAGPcsCheck.SetValue("U_PcsNo", liPcsNo.ToString)
+                                loDAGPcsCheck.SetValue("U_PcsCode", CStr(loDTTemp.GetValue("U_PcsCode")))
+                                loDAGPcsCheck.SetValue("U_WorkCenter", CStr(loDTTemp.GetValue("U_WorkCenter")))
+                                loDAGPcsCheck.SetValue("U_PcsDesp", CStr(loDTTemp.GetValue("U_PcsDesp")))
+                                loDAGPcsCheck.SetValue("U_IssueTask", CStr(loDTTemp.GetValue("U_IssueTask")))
+                                loDAGPcsCheck.SetValue("U_Sampling", CStr(loDTTemp.GetValue("U_Sampling")))
+                                loDAGPcsCheck.SetValue("U_Keepsample", CStr(loDTTemp.GetValue("U_Keepsample")))
+                                loDAGPcsCheck.SetValue("U_ChkAll", CStr(loDTTemp.GetValue("U_ChkAll")))
+                                loDAGPcsCheck.SetValue("U_JudgeStd", CStr(loDTTemp.GetValue("U_JudgeStd")))
                             Next
                         End If
 
@@ -339,23 +339,23 @@ Public Class Q0120
                             For i = 0 To loDTTemp.Rows.Count - 1
                                 loDTTemp.Rows.Offset = i
 
-                                loDAGSamplPlan.SetRecordsCount(loDAGSamplPlan.GetRecordsCount + 1, True)
-                                loDAGSamplPlan.Offset = loDAGSamplPlan.GetRecordsCount - 1
+                                loDAGCharCheck.SetRecordsCount(loDAGCharCheck.GetRecordsCount + 1, True)
+                                loDAGCharCheck.Offset = loDAGCharCheck.GetRecordsCount - 1
                                 Int32.TryParse(loDTTemp.GetValue("LineId"), liLineId)
                                 Int32.TryParse(loDTTemp.GetValue("U_PcsNo"), liPcsNo)
                                 ' A limit that does not parse is stored as 0.
                                 Decimal.TryParse(loDTTemp.GetValue("U_LowLimit"), lnLowLimit)
                                 Decimal.TryParse(loDTTemp.GetValue("U_UpLimit"), lnUpLimit)
 
-                                loDAGSamplPlan.SetValue("LineId", liLineId.ToString)
-                                loDAGSamplPlan.SetValue("U_PcsNo", liPcsNo.ToString)
-                                loDAGSamplPlan.SetValue("U_CharCode", CStr(loDTTemp.GetValue("U_CharCode")))
-                                loDAGSamplPlan.SetValue("U_CharName", CStr(loDTTemp.GetValue("U_CharName")))
-                                loDAGSamplPlan.SetValue("U_Sampling", CStr(loDTTemp.GetValue("U_Sampling")))
-                                loDAGSamplPlan.SetValue("U_Judge", CStr(loDTTemp.GetValue("U_Judge")))
-                                loDAGSamplPlan.SetValue("U_LowLimit", lnLowLimit.ToString)
-                                loDAGSamplPlan.SetValue("U_UpLimit", lnUpLimit.ToString)
-                                loDAGSamplPlan.SetValue("U_JudgeStd", CStr(loDTTemp.GetValue("U_JudgeStd")))
+                                loDAGCharCheck.SetValue("LineId", liLineId.ToString)
+                                loDAGCharCheck.SetValue("U_PcsNo", liPcsNo.ToString)
+                                loDAGCharCheck.SetValue("U_CharCode", CStr(loDTTemp.GetValue("U_CharCode")))
+                                loDAGCharCheck.SetValue("U_CharName", CStr(loDTTemp.GetValue("U_CharName")))
+                                loDAGCharCheck.SetValue("U_Sampling", CStr(loDTTemp.GetValue("U_Sampling")))
+                                loDAGCharCheck.SetValue("U_Judge", CStr(loDTTemp.GetValue("U_Judge")))
+                                loDAGCharCheck.SetValue("U_LowLimit", lnLowLimit.ToString)
+                                loDAGCharCheck.SetValue("U_UpLimit", lnUpLimit.ToString)
+                                loDAGCharCheck.SetValue("U_JudgeStd", CStr(loDTTemp.GetValue("U_JudgeStd")))
                             Next
                         End If
 
