@@ -206,7 +206,7 @@ Public Class Q0130
     Private Sub CreateSystemDraft(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer)
         ' 生成采购收货草稿
         Dim ioPoDraftBo As BusinessObject = MyBusinessObject.CreateBusinessObject("112")
-        Dim ioHdDag, ioRowDag, ioSerialDag, ioBinDag, ioBinHdDag, ioBinRowDag, ioBinSerialDag, ioBinDraftRowDag, ioQueryDag As DataAccessGate
+        Dim ioHdDag, ioRowDag, ioSerialDag, ioBinDag, ioDraftHdDag, ioDraftRowDag, ioDraftSerialDag, ioDraftBatchDag, ioQueryDag As DataAccessGate
         Dim strCardCode, strLocCode As String
         Dim strPreRecEntry, strPreRecNum As String
         Dim strDraftDocEntry, strPoDraftDocNum As String
@@ -218,7 +218,7 @@ Public Class Q0130
         Dim dLineOpenQty As Decimal
         Dim strDistNumber As String
         Dim bDftClose As Boolean
-        Dim iBaseDocEntry, iBaseLineNum, iDcrType As Integer
+        Dim iBaseDocEntry, iBaseLineNum, iDraftLineNum As Integer
         Dim iPoDraftRowLine, iDcrBaseLine, iIdentity, iDraftRowLine As Integer
         Dim dBinQty As Decimal
 
@@ -229,7 +229,7 @@ Public Class Q0130
             bDftClose = False
 
             ' 存放行收货数据
-            Dim soBachRow As New List(Of Integer)
+            Dim soBatchRow As New List(Of Integer)
             ' 存放行收货数据 Key=LineId Value=行号
             Dim soLinIdRecDt As New SortedList(Of Integer, Integer)
             ' 存放序列数据
@@ -238,7 +238,7 @@ Public Class Q0130
             ' 发票（10000056）
             Dim soSerialDt As New SortedList(Of Integer, List(Of Integer))
             ' 发票（10000057）
-            Dim soBinDt As New SortedList(Of Integer, List(Of Integer))
+            Dim soBatchDt As New SortedList(Of Integer, List(Of Integer))
             ' 退货（10000056）
             Dim soDcnSerialDt As New SortedList(Of Integer, List(Of Integer))
             ' 退货（10000057）
@@ -253,13 +253,13 @@ Public Class Q0130
             ioBinDag = MyBusinessObject.GetDAG(et_ArrayOffset.OffsetColumn3)
 
             ' 采购收货单头
-            ioBinHdDag = ioPoDraftBo.GetDAG(et_ArrayOffset.OffsetMain)
+            ioDraftHdDag = ioPoDraftBo.GetDAG(et_ArrayOffset.OffsetMain)
             ' 采购收货单行
-            ioBinRowDag = ioPoDraftBo.GetDAG(et_ArrayOffset.OffsetColumn)
+            ioDraftRowDag = ioPoDraftBo.GetDAG(et_ArrayOffset.OffsetColumn)
             ' 采购收货单发票序列行
-            ioBinSerialDag = ioPoDraftBo.GetDAG("10000056", et_ArrayOffset.OffsetMain)
+            ioDraftSerialDag = ioPoDraftBo.GetDAG("10000056", et_ArrayOffset.OffsetMain)
             ' 采购收货单发票批次行
-            ioBinDraftRowDag = ioPoDraftBo.GetDAG("10000057", et_ArrayOffset.OffsetMain)
+            ioDraftBatchDag = ioPoDraftBo.GetDAG("10000057", et_ArrayOffset.OffsetMain)
 
             ' This cloned query gate on purchase order lines is queried again for each pre-receipt
             ' line to read prices.
@@ -282,7 +282,7 @@ Public Class Q0130
             Next
 
             ' Sub-rows are grouped by U_PreRecLine per object type. Rows of type 10000056 feed
-            ' ioBinSerialDag, rows of type 10000057 feed ioBinDraftRowDag, and other types add no
+            ' ioDraftSerialDag, rows of type 10000057 feed ioDraftBatchDag, and other types add no
             ' draft rows. An unparsable U_PreRecLine becomes 0.
             For iSerialIndex = 0 To ioSerialDag.GetRecordsCount - 1
                 Integer.TryParse(ioSerialDag.GetValue("U_PreRecLine", iSerialIndex), iLineId)
@@ -291,19 +291,19 @@ Public Class Q0130
 
                 If strObjAbso = "10000056" Then
                     If Not soSerialDt.ContainsKey(iLineId) Then
-                        soBachRow = New List(Of Integer)
-                        soBachRow.Add(iSerialIndex)
-                        soSerialDt.Add(iLineId, soBachRow)
+                        soBatchRow = New List(Of Integer)
+                        soBatchRow.Add(iSerialIndex)
+                        soSerialDt.Add(iLineId, soBatchRow)
                     Else
                         soSerialDt(iLineId).Add(iSerialIndex)
                     End If
                 ElseIf strObjAbso = "10000057" Then
-                    If Not soBinDt.ContainsKey(iLineId) Then
-                        soBachRow = New List(Of Integer)
-                        soBachRow.Add(iSerialIndex)
-                        soBinDt.Add(iLineId, soBachRow)
+                    If Not soBatchDt.ContainsKey(iLineId) Then
+                        soBatchRow = New List(Of Integer)
+                        soBatchRow.Add(iSerialIndex)
+                        soBatchDt.Add(iLineId, soBatchRow)
                     Else
-                        soBinDt(iLineId).Add(iSerialIndex)
+                        soBatchDt(iLineId).Add(iSerialIndex)
                     End If
                 End If
                 strDcrDistCoditon = iLineId.ToString + "," + strDistNumber
@@ -317,23 +317,23 @@ Public Class Q0130
             strPreRecNum = ioHdDag.GetValue("DocNum", 0)
             dLineTotal = 0
             ' 添加采购入库单头信息
-            ioBinRowDag.SetRecordsCount(0, False)
-            ioBinSerialDag.SetRecordsCount(0, False)
-            ioBinDraftRowDag.SetRecordsCount(0, False)
+            ioDraftRowDag.SetRecordsCount(0, False)
+            ioDraftSerialDag.SetRecordsCount(0, False)
+            ioDraftBatchDag.SetRecordsCount(0, False)
 
-            ioBinHdDag.SetValue("CardCode", strCardCode, 0)
-            ioBinHdDag.SetValue("ObjType", "20", 0)
-            ioBinHdDag.SetValue("UpdInvnt", "G", 0)
-            ioBinHdDag.SetValue("UpdCardBal", "D", 0)
-            ioBinHdDag.SetValue("DocType", "I", 0)
+            ioDraftHdDag.SetValue("CardCode", strCardCode, 0)
+            ioDraftHdDag.SetValue("ObjType", "20", 0)
+            ioDraftHdDag.SetValue("UpdInvnt", "G", 0)
+            ioDraftHdDag.SetValue("UpdCardBal", "D", 0)
+            ioDraftHdDag.SetValue("DocType", "I", 0)
             ' 添加采购入库单行信息
             For iPreRowIndex = 0 To ioRowDag.GetRecordsCount - 1
                 Integer.TryParse(ioRowDag.GetValue("U_PNDftEntry", iPreRowIndex), iBaseDocEntry)
                 Decimal.TryParse(ioRowDag.GetValue("U_RecQty", iPreRowIndex), dLineOpenQty)
                 If dLineOpenQty > 0 AndAlso iBaseDocEntry <= 0 Then
                     ' 采购收货单行信息
-                    ioBinRowDag.SetRecordsCount(ioBinRowDag.GetRecordsCount + 1, True)
-                    iDcrLineNum = ioBinRowDag.GetRecordsCount - 1
+                    ioDraftRowDag.SetRecordsCount(ioDraftRowDag.GetRecordsCount + 1, True)
+                    iDcrLineNum = ioDraftRowDag.GetRecordsCount - 1
 
                     ' 采购收货单-采购申请单列
                     strBaseEntry = ioRowDag.GetValue("U_BsEntry", iPreRowIndex)
@@ -360,32 +360,32 @@ Public Class Q0130
                     Decimal.TryParse(ioQueryDag.GetValue("PriceBefDi", 0), dPriceBefDi)
                     Decimal.TryParse(ioQueryDag.GetValue("PriceAfVAT", 0), dPriceAfVAT)
 
-                    ioBinRowDag.SetValue("LineNum", System.Convert.ToString(iDcrLineNum), iDcrLineNum)
-                    ioBinRowDag.SetValue("BaseType", "22", iDcrLineNum)
-                    ioBinRowDag.SetValue("BaseEntry", strBaseEntry, iDcrLineNum)
-                    ioBinRowDag.SetValue("BaseLine", strBaseLineNum, iDcrLineNum)
-                    ioBinRowDag.SetValue("ItemCode", strItemCode, iDcrLineNum)
-                    ioBinRowDag.SetValue("Factor1", "1", iDcrLineNum)
-                    ioBinRowDag.SetValue("Factor2", "1", iDcrLineNum)
-                    ioBinRowDag.SetValue("Factor3", "1", iDcrLineNum)
-                    ioBinRowDag.SetValue("Factor4", "1", iDcrLineNum)
-                    ioBinRowDag.SetValue("Quantity", System.Convert.ToString(dLineOpenQty), iDcrLineNum)
-                    ioBinRowDag.SetValue("PriceBefDi", System.Convert.ToString(dPriceBefDi), iDcrLineNum)
-                    ioBinRowDag.SetValue("WhsCode", strLocCode, iDcrLineNum)
-                    ioBinRowDag.SetValue("U_M0_PreRecEntry", strPreRecEntry, iDcrLineNum)
-                    ioBinRowDag.SetValue("U_M0_PreRecNum", strPreRecNum, iDcrLineNum)
-                    ioBinRowDag.SetValue("U_M0_PreRecLine", iLineId.ToString, iDcrLineNum)
+                    ioDraftRowDag.SetValue("LineNum", System.Convert.ToString(iDcrLineNum), iDcrLineNum)
+                    ioDraftRowDag.SetValue("BaseType", "22", iDcrLineNum)
+                    ioDraftRowDag.SetValue("BaseEntry", strBaseEntry, iDcrLineNum)
+                    ioDraftRowDag.SetValue("BaseLine", strBaseLineNum, iDcrLineNum)
+                    ioDraftRowDag.SetValue("ItemCode", strItemCode, iDcrLineNum)
+                    ioDraftRowDag.SetValue("Factor1", "1", iDcrLineNum)
+                    ioDraftRowDag.SetValue("Factor2", "1", iDcrLineNum)
+                    ioDraftRowDag.SetValue("Factor3", "1", iDcrLineNum)
+                    ioDraftRowDag.SetValue("Factor4", "1", iDcrLineNum)
+                    ioDraftRowDag.SetValue("Quantity", System.Convert.ToString(dLineOpenQty), iDcrLineNum)
+                    ioDraftRowDag.SetValue("PriceBefDi", System.Convert.ToString(dPriceBefDi), iDcrLineNum)
+                    ioDraftRowDag.SetValue("WhsCode", strLocCode, iDcrLineNum)
+                    ioDraftRowDag.SetValue("U_M0_PreRecEntry", strPreRecEntry, iDcrLineNum)
+                    ioDraftRowDag.SetValue("U_M0_PreRecNum", strPreRecNum, iDcrLineNum)
+                    ioDraftRowDag.SetValue("U_M0_PreRecLine", iLineId.ToString, iDcrLineNum)
 
                     iPoDraftRowLine = soLinIdRecDt(iLineId)
 
                     ' 添加序列
                     If soSerialDt.ContainsKey(iLineId) Then
-                        soBachRow = soSerialDt(iLineId)
+                        soBatchRow = soSerialDt(iLineId)
                         iSubLineNum = 0
-                        For Each iRowIndex As Integer In soBachRow
+                        For Each iRowIndex As Integer In soBatchRow
                             soBinCodeDt.Add(iRowIndex, soBinCodeDt.Count)
-                            ioBinSerialDag.SetRecordsCount(ioBinSerialDag.GetRecordsCount + 1, True)
-                            iSerialLineNum = ioBinSerialDag.GetRecordsCount - 1
+                            ioDraftSerialDag.SetRecordsCount(ioDraftSerialDag.GetRecordsCount + 1, True)
+                            iSerialLineNum = ioDraftSerialDag.GetRecordsCount - 1
                             ' iBaseDocEntry and iBaseLineNum are reused here for U_SysNumber and
                             ' U_MdAbsEntry; the outer loop reads them again for each row.
                             ' SysNumber is written only when positive, so a zero or unparsable
@@ -394,46 +394,46 @@ Public Class Q0130
                             Integer.TryParse(ioSerialDag.GetValue("U_MdAbsEntry", iRowIndex), iBaseLineNum)
                             Decimal.TryParse(ioSerialDag.GetValue("U_Quantity", iRowIndex), dBinQty)
                             strDistNumber = ioSerialDag.GetValue("U_DistNumber", iRowIndex)
-                            ioBinSerialDag.SetValue("LineNum", iSerialLineNum.ToString, iSerialLineNum)
-                            ioBinSerialDag.SetValue("DocLineNum", iDcrLineNum.ToString, iSerialLineNum)
+                            ioDraftSerialDag.SetValue("LineNum", iSerialLineNum.ToString, iSerialLineNum)
+                            ioDraftSerialDag.SetValue("DocLineNum", iDcrLineNum.ToString, iSerialLineNum)
                             ' LineNum counts across the whole draft, DocLineNum points to the
                             ' draft row, and BaseLinNum restarts at 0 for each pre-receipt line.
-                            ioBinSerialDag.SetValue("BaseLinNum", iSubLineNum.ToString, iSerialLineNum)
-                            ioBinSerialDag.SetValue("DocType", "1", iSerialLineNum)
-                            ioBinSerialDag.SetValue("BaseType", "22", iSerialLineNum)
-                            ioBinSerialDag.SetValue("Quantity", System.Convert.ToString(dBinQty), iSerialLineNum)
-                            ioBinSerialDag.SetValue("DistNumber", strDistNumber, iSerialLineNum)
+                            ioDraftSerialDag.SetValue("BaseLinNum", iSubLineNum.ToString, iSerialLineNum)
+                            ioDraftSerialDag.SetValue("DocType", "1", iSerialLineNum)
+                            ioDraftSerialDag.SetValue("BaseType", "22", iSerialLineNum)
+                            ioDraftSerialDag.SetValue("Quantity", System.Convert.ToString(dBinQty), iSerialLineNum)
+                            ioDraftSerialDag.SetValue("DistNumber", strDistNumber, iSerialLineNum)
                             If iBaseDocEntry > 0 Then
-                                ioBinSerialDag.SetValue("SysNumber", System.Convert.ToString(iBaseDocEntry), iSerialLineNum)
+                                ioDraftSerialDag.SetValue("SysNumber", System.Convert.ToString(iBaseDocEntry), iSerialLineNum)
                             End If
-                            ioBinSerialDag.SetValue("DocEntry", System.Convert.ToString(iBaseLineNum), iSerialLineNum)
+                            ioDraftSerialDag.SetValue("DocEntry", System.Convert.ToString(iBaseLineNum), iSerialLineNum)
                             iSubLineNum += 1
                         Next
                     End If
 
                     ' 添加批号
-                    If soBinDt.ContainsKey(iLineId) Then
-                        soBachRow = soBinDt(iLineId)
+                    If soBatchDt.ContainsKey(iLineId) Then
+                        soBatchRow = soBatchDt(iLineId)
                         iSubLineNum = 0
-                        For Each iRowIndex As Integer In soBachRow
+                        For Each iRowIndex As Integer In soBatchRow
                             soBinCodeDt.Add(iRowIndex, soBinCodeDt.Count)
-                            ioBinDraftRowDag.SetRecordsCount(ioBinDraftRowDag.GetRecordsCount + 1, True)
-                            iSerialLineNum = ioBinDraftRowDag.GetRecordsCount - 1
+                            ioDraftBatchDag.SetRecordsCount(ioDraftBatchDag.GetRecordsCount + 1, True)
+                            iSerialLineNum = ioDraftBatchDag.GetRecordsCount - 1
                             Integer.TryParse(ioSerialDag.GetValue("U_SysNumber", iRowIndex), iBaseDocEntry)
                             Integer.TryParse(ioSerialDag.GetValue("U_MdAbsEntry", iRowIndex), iBaseLineNum)
                             Decimal.TryParse(ioSerialDag.GetValue("U_Quantity", iRowIndex), dBinQty)
                             strDistNumber = ioSerialDag.GetValue("U_DistNumber", iRowIndex)
-                            ioBinDraftRowDag.SetValue("LineNum", iSerialLineNum.ToString, iSerialLineNum)
-                            ioBinDraftRowDag.SetValue("DocLineNum", iDcrLineNum.ToString, iSerialLineNum)
-                            ioBinDraftRowDag.SetValue("BaseLinNum", iSubLineNum.ToString, iSerialLineNum)
-                            ioBinDraftRowDag.SetValue("DocType", "1", iSerialLineNum)
-                            ioBinDraftRowDag.SetValue("BaseType", "22", iSerialLineNum)
-                            ioBinDraftRowDag.SetValue("Quantity", System.Convert.ToString(dBinQty), iSerialLineNum)
-                            ioBinDraftRowDag.SetValue("DistNumber", strDistNumber, iSerialLineNum)
+                            ioDraftBatchDag.SetValue("LineNum", iSerialLineNum.ToString, iSerialLineNum)
+                            ioDraftBatchDag.SetValue("DocLineNum", iDcrLineNum.ToString, iSerialLineNum)
+                            ioDraftBatchDag.SetValue("BaseLinNum", iSubLineNum.ToString, iSerialLineNum)
+                            ioDraftBatchDag.SetValue("DocType", "1", iSerialLineNum)
+                            ioDraftBatchDag.SetValue("BaseType", "22", iSerialLineNum)
+                            ioDraftBatchDag.SetValue("Quantity", System.Convert.ToString(dBinQty), iSerialLineNum)
+                            ioDraftBatchDag.SetValue("DistNumber", strDistNumber, iSerialLineNum)
                             If iBaseDocEntry > 0 Then
-                                ioBinDraftRowDag.SetValue("SysNumber", System.Convert.ToString(iBaseDocEntry), iSerialLineNum)
+                                ioDraftBatchDag.SetValue("SysNumber", System.Convert.ToString(iBaseDocEntry), iSerialLineNum)
                             End If
-                            ioBinDraftRowDag.SetValue("DocEntry", System.Convert.ToString(iBaseLineNum), iSerialLineNum)
+                            ioDraftBatchDag.SetValue("DocEntry", System.Convert.ToString(iBaseLineNum), iSerialLineNum)
                             iSubLineNum += 1
                         Next
                     End If
@@ -459,13 +459,13 @@ Public Class Q0130
                 ' LineId here is the row position plus one.
                 For j = 0 To ioTempDt.Rows.Count - 1
                     ioTempDt.Rows.Offset = j
-                    ioBinRowDag.SetValue("DiscPrcnt", ioTempDt.GetValue("LineDisc"), j)
+                    ioDraftRowDag.SetValue("DiscPrcnt", ioTempDt.GetValue("LineDisc"), j)
                     ' Each line total is rounded to 2 places away from zero before summing, so
                     ' DocTotal is the sum of the rounded lines.
                     dLineTotal += Math.Round(ioTempDt.GetValue("LineTotal"), 2, MidpointRounding.AwayFromZero)
                 Next
             End If
-            ioBinHdDag.SetValue("DocTotal", System.Convert.ToString(dLineTotal), 0)
+            ioDraftHdDag.SetValue("DocTotal", System.Convert.ToString(dLineTotal), 0)
             ' Unlike the QC path, ErrorID here carries the Add return code itself.
             iAddErrorID = ioPoDraftBo.Add(True)
             If iAddErrorID <> 0 Then
@@ -476,11 +476,11 @@ Public Class Q0130
 
             ' From here on the draft already exists. A failure below leaves it in place while the
             ' pre-receipt lines are not stamped with it.
-            strDraftDocEntry = ioBinHdDag.GetValue("DocEntry", 0)
-            strPoDraftDocNum = ioBinHdDag.GetValue("DocNum", 0)
+            strDraftDocEntry = ioDraftHdDag.GetValue("DocEntry", 0)
+            strPoDraftDocNum = ioDraftHdDag.GetValue("DocNum", 0)
 
             iIdentity = 0
-            iDcrType = 0
+            iDraftLineNum = 0
 
             strSqlQuery = "declare @table table(DocEntry int, LineId int, LineNum int, ItemCode nvarchar(30), SnBType nvarchar(30), UniqueNum nvarchar(30), BinEntry int, Quantity decimal(20,6))" + vbCrLf
             For iBinSerIndex = 0 To ioBinDag.GetRecordsCount - 1
@@ -490,7 +490,7 @@ Public Class Q0130
                     ' The position of the LineId in soLinIdRecDt serves as the draft LineNum. The
                     ' list is sorted by LineId while draft rows were appended by row index, so the
                     ' two agree only while LineIds rise with row index.
-                    iDcrType = soLinIdRecDt.IndexOfKey(iLineId)
+                    iDraftLineNum = soLinIdRecDt.IndexOfKey(iLineId)
                     strObjAbso = ioBinDag.GetValue("U_ObjType", iBinSerIndex)
                     ' 获取序列数据（收货行只支持发票(10000056)与退货(10000057)类型）
                     If strObjAbso = "10000056" Then
@@ -505,7 +505,7 @@ Public Class Q0130
                     ' DRF19. SnBType maps 10000056 to 10000068 and 10000057 to 10000069. An empty
                     ' SnBType marks a bin row without serial or batch numbers.
                     strSqlQuery += "insert into @table (DocEntry, LineId, LineNum, ItemCode, SnBType, UniqueNum, BinEntry, Quantity) values (" + _
-                        strDraftDocEntry + ", " + iIdentity.ToString + ", " + System.Convert.ToString(iDcrType) + ", '" + _
+                        strDraftDocEntry + ", " + iIdentity.ToString + ", " + System.Convert.ToString(iDraftLineNum) + ", '" + _
                         Replace(ioRowDag.GetValue("U_ItemCode", iDcrBaseLine), "'", "''") + "', '" + strSnBType + "', '" + Replace(ioBinDag.GetValue("U_UniqueNum", iBinSerIndex), "'", "''") + "', " + _
                         Integer.Parse(ioBinDag.GetValue("U_BinEntry", iBinSerIndex), NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture) + ", " + _
                         Decimal.Parse(ioBinDag.GetValue("U_Quantity", iBinSerIndex), NumberStyles.Number, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture) + ")" + vbCrLf
