@@ -100,13 +100,13 @@ Public Class Q0210
                     Return
             End Select
 
-            ' loD maps a supplier code to the offsets of its lines, and loAmount maps it to their
-            ' summed line total. Rows 0 (A, 100), 2 (B, 50) and 3 (A, 30) give A:[0,3] with 130
-            ' and B:[2] with 50. Suppliers are then handled in sorted key order.
-            Dim loD As New SortedList
+            ' loCardLines maps a supplier code to the offsets of its lines, and loAmount maps it to
+            ' their summed line total. Rows 0 (A, 100), 2 (B, 50) and 3 (A, 30) give A:[0,3] with
+            ' 130 and B:[2] with 50. Suppliers are then handled in sorted key order.
+            Dim loCardLines As New SortedList
             Dim loOffsetList As ArrayList
-            Dim lsUnCode As String
-            Dim ldDlToal As Decimal
+            Dim lsCardCode As String
+            Dim ldTotal As Decimal
             '行明细金额
             Dim loAmount As New SortedList
 
@@ -115,29 +115,29 @@ Public Class Q0210
                 ' is above 0. An unparsable total reads as 0 and the line is dropped.
                 If poDagLine.GetValue("U_DealType", i) = "F" AndAlso Not String.IsNullOrEmpty(poDagLine.GetValue("U_ItemCode", i)) Then
 
-                    lsUnCode = poDagLine.GetValue("U_CardCode", i)
-                    Decimal.TryParse(poDagLine.GetValue("U_LineTotal", i), ldDlToal)
-                    If ldDlToal > 0 Then
+                    lsCardCode = poDagLine.GetValue("U_CardCode", i)
+                    Decimal.TryParse(poDagLine.GetValue("U_LineTotal", i), ldTotal)
+                    If ldTotal > 0 Then
                         '同一供应商进行合并
-                        If loD.ContainsKey(lsUnCode) Then
-                            loOffsetList = loD.Item(lsUnCode)
+                        If loCardLines.ContainsKey(lsCardCode) Then
+                            loOffsetList = loCardLines.Item(lsCardCode)
                             loOffsetList.Add(i)
-                            loD(lsUnCode) = loOffsetList
-                            loAmount(lsUnCode) += ldDlToal
+                            loCardLines(lsCardCode) = loOffsetList
+                            loAmount(lsCardCode) += ldTotal
                         Else
                             loOffsetList = New ArrayList
                             loOffsetList.Add(i)
-                            loD.Add(lsUnCode, loOffsetList)
-                            loAmount.Add(lsUnCode, ldDlToal)
+                            loCardLines.Add(lsCardCode, loOffsetList)
+                            loAmount.Add(lsCardCode, ldTotal)
                         End If
                     End If
                 End If
             Next
-            Dim loOtListDe As IDictionaryEnumerator = loD.GetEnumerator
-            While loOtListDe.MoveNext
-                ldDlToal = loAmount(loOtListDe.Key)
+            Dim loCardLinesEnum As IDictionaryEnumerator = loCardLines.GetEnumerator
+            While loCardLinesEnum.MoveNext
+                ldTotal = loAmount(loCardLinesEnum.Key)
                 '按供应商创建扣款单
-                CreateDeducTionDoc(BubbleEvent, ErrorID, loOtListDe.Value, poDagLine, ldDlToal)
+                CreateDeductionDoc(BubbleEvent, ErrorID, loCardLinesEnum.Value, poDagLine, ldTotal)
             End While
         Catch ex As Exception
             Throw ex
@@ -147,7 +147,7 @@ Public Class Q0210
     ''' <summary>
     ''' 创建扣款单
     ''' </summary>
-    Private Sub CreateDeducTionDoc(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer, ByVal loOffsetList As ArrayList, ByRef loDagLine As DataAccessGate, ByVal ldDisToal As Decimal)
+    Private Sub CreateDeductionDoc(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer, ByVal loOffsetList As ArrayList, ByRef loDagLine As DataAccessGate, ByVal ldDocTotal As Decimal)
         If Not BubbleEvent Then Return
         Dim liBsEntry As Integer
         Dim liBsNum As Integer
@@ -165,7 +165,7 @@ Public Class Q0210
             poDagHead.SetValue("U_BsType", "Q0210")
             poDagHead.SetValue("U_BsEntry", liBsEntry.ToString)
             poDagHead.SetValue("U_BsNum", liBsNum.ToString)
-            poDagHead.SetValue("U_DocTotal", ldDisToal.ToString)
+            poDagHead.SetValue("U_DocTotal", ldDocTotal.ToString)
             poDagHead.SetValue("U_DocDate", Today.ToString("yyyyMMdd"))
             ' A new deduction starts with an open total of 0 and status "O".
             poDagHead.SetValue("U_OpenTotal", "0")
@@ -205,7 +205,7 @@ Public Class Q0210
     ''' </summary>
     Private Sub CreatePurchaseReBySupplier(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer)
         If Not BubbleEvent Then Return
-        Dim loNoSortList As New SortedList
+        Dim loBatchList As New SortedList
         Try
             Dim poDagHead As DataAccessGate = Me.MyBusinessObject.GetDAG(et_ArrayOffset.mc_ill_First)
             '单据类型
@@ -221,14 +221,14 @@ Public Class Q0210
             For i = 0 To loLineLotDag.GetRecordsCount - 1
                 Integer.TryParse(loLineLotDag.GetValue("U_ItemNo", i), liItemNo)
                 If liItemNo > 0 Then
-                    If loNoSortList.ContainsKey(liItemNo) Then
-                        loRowArray = loNoSortList(liItemNo)
+                    If loBatchList.ContainsKey(liItemNo) Then
+                        loRowArray = loBatchList(liItemNo)
                         loRowArray.Add(i)
-                        loNoSortList(liItemNo) = loRowArray
+                        loBatchList(liItemNo) = loRowArray
                     Else
                         loRowArray = New ArrayList
                         loRowArray.Add(i)
-                        loNoSortList.Add(liItemNo, loRowArray)
+                        loBatchList.Add(liItemNo, loRowArray)
                     End If
                 End If
             Next
@@ -245,35 +245,35 @@ Public Class Q0210
                     Return
             End Select
 
-            Dim loD As New SortedList
+            Dim loCardLines As New SortedList
             Dim loOffsetList As ArrayList
-            Dim lsUnCode As String
+            Dim lsCardCode As String
             Dim ldQty As Decimal
 
             For i = 0 To loLineDag.GetRecordsCount - 1
                 ' Only deal type "R" lines with an item code and a quantity above 0 are returned.
                 ' They are grouped per supplier, with no amount summed.
                 If loLineDag.GetValue("U_DealType", i) = "R" AndAlso Not String.IsNullOrEmpty(loLineDag.GetValue("U_ItemCode", i)) Then
-                    lsUnCode = loLineDag.GetValue("U_CardCode", i)
+                    lsCardCode = loLineDag.GetValue("U_CardCode", i)
                     Decimal.TryParse(loLineDag.GetValue("U_Quantity", i), ldQty)
                     If ldQty > 0 Then
-                        If loD.ContainsKey(lsUnCode) Then
-                            loOffsetList = loD.Item(lsUnCode)
+                        If loCardLines.ContainsKey(lsCardCode) Then
+                            loOffsetList = loCardLines.Item(lsCardCode)
                             loOffsetList.Add(i)
-                            loD(lsUnCode) = loOffsetList
+                            loCardLines(lsCardCode) = loOffsetList
                         Else
                             loOffsetList = New ArrayList
                             loOffsetList.Add(i)
-                            loD.Add(lsUnCode, loOffsetList)
+                            loCardLines.Add(lsCardCode, loOffsetList)
                         End If
                     End If
                 End If
             Next
-            Dim loOtListDe As IDictionaryEnumerator = loD.GetEnumerator
-            While loOtListDe.MoveNext
+            Dim loCardLinesEnum As IDictionaryEnumerator = loCardLines.GetEnumerator
+            While loCardLinesEnum.MoveNext
                 ' The whole batch index goes to each supplier's document, and each document takes
                 ' only the batches matching its own lines' item numbers.
-                CreatePurchaseReDoc(BubbleEvent, ErrorID, loOtListDe.Value, loLineDag, loNoSortList)
+                CreatePurchaseReDoc(BubbleEvent, ErrorID, loCardLinesEnum.Value, loLineDag, loBatchList)
             End While
         Catch ex As Exception
             Throw ex
@@ -286,8 +286,8 @@ Public Class Q0210
     ''' </summary>
     Private Sub CreatePurchaseReDoc(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer, ByVal loOffsetList As ArrayList, ByRef loDagLine As DataAccessGate, ByVal loBatchList As SortedList)
         If Not BubbleEvent Then Return
-        Dim lsBsEntry As Integer
-        Dim lsBsNum As Integer
+        Dim liBsEntry As Integer
+        Dim liBsNum As Integer
         Dim liBPLId As Integer
         ' This is the purchase return request object. It is released in Finally whatever happens.
         Dim loBo As BusinessObject = Me.MyBusinessObject.CreateBusinessObject("B3070")
@@ -296,8 +296,8 @@ Public Class Q0210
         ' first.
         Dim loLineLotDag As DataAccessGate = Me.MyBusinessObject.GetDAG(et_ArrayOffset.mc_ill_Sixteen)
         Try
-            Integer.TryParse(Me.MyBusinessObject.GetValue("DocEntry", et_ArrayOffset.mc_ill_First, 0), lsBsEntry)
-            Integer.TryParse(Me.MyBusinessObject.GetValue("DocNum", et_ArrayOffset.mc_ill_First, 0), lsBsNum)
+            Integer.TryParse(Me.MyBusinessObject.GetValue("DocEntry", et_ArrayOffset.mc_ill_First, 0), liBsEntry)
+            Integer.TryParse(Me.MyBusinessObject.GetValue("DocNum", et_ArrayOffset.mc_ill_First, 0), liBsNum)
             Integer.TryParse(Me.MyBusinessObject.GetValue("U_BPLId", et_ArrayOffset.mc_ill_First, 0), liBPLId)
             Dim poDagHead As DataAccessGate = loBo.GetDAG(et_ArrayOffset.mc_ill_First)
             '采购退货申请行
@@ -353,8 +353,8 @@ Public Class Q0210
                 Integer.TryParse(loDagLine.GetValue("U_ItemNo"), liItemNo)
                 If loBatchList.ContainsKey(liItemNo) Then
                     loLtArray = loBatchList(liItemNo)
-                    For Each lsOffset As Integer In loLtArray
-                        loLineLotDag.Offset = lsOffset
+                    For Each liLotOffset As Integer In loLtArray
+                        loLineLotDag.Offset = liLotOffset
                         loLineLotDag2.SetRecordsCount(liLotLineId, True)
                         loLineLotDag2.Offset = liLotLineId - 1
                         loLineLotDag2.SetValue("LineId", Convert.ToString(liLotLineId))
@@ -434,7 +434,7 @@ Public Class Q0210
     Private Sub CreateWoDoc(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer, ByVal liOffset As Integer)
         Dim lsSql As String = ""
         '单据主键
-        Dim liBsEntry, liWoEntry As Integer
+        Dim liBPLId, liWoEntry As Integer
         Dim ldQty As Decimal
         Dim loBo As BusinessObject = Nothing
         '取工单元数据
@@ -445,8 +445,7 @@ Public Class Q0210
 
         Dim loDT As boUDOExt.DataTable = Me.GetDataTable("Z23_Sql")
 
-        ' U_BPLId is read into liBsEntry and later copied to the new work order's U_BPLId.
-        Integer.TryParse(poDagHead.GetValue("U_BPLId", 0), liBsEntry)
+        Integer.TryParse(poDagHead.GetValue("U_BPLId", 0), liBPLId)
         Integer.TryParse(poDagLine.GetValue("U_WoEntry"), liWoEntry)
         Try
             loBo = Me.MyBusinessObject.CreateBusinessObject("M0120")
@@ -472,7 +471,7 @@ Public Class Q0210
                 '计划员为空
                 poDagHeadWo.SetValue("U_Planner", "", 0)
                 poDagHeadWo.SetValue("U_DocDate", Today.ToString("yyyyMMdd"), 0)
-                poDagHeadWo.SetValue("U_BPLId", liBsEntry.ToString, 0)
+                poDagHeadWo.SetValue("U_BPLId", liBPLId.ToString, 0)
                 Decimal.TryParse(poDagLine.GetValue("U_Quantity"), ldQty)
                 poDagHeadWo.SetValue("U_Quantity", ldQty.ToString, 0)
                 poDagHeadWo.SetValue("U_Type", "3", 0)
@@ -575,7 +574,6 @@ Public Class Q0210
                         poDagLineWoPcs.SetValue("U_FbGrainSiz", loDT.GetValue("U_FbGrainSiz", i), i) '反馈粒度
                         poDagLineWoPcs.SetValue("U_Dispatch", loDT.GetValue("U_Dispatch", i), i) '派工工序
                         poDagLineWoPcs.SetValue("U_SetAnlys", loDT.GetValue("U_SetAnlys", i), i) '设定分析
-                        poDagLineWoPcs.SetValue("U_SetAnlys", loDT.GetValue("U_SetAnlys", i), i)
                         poDagLineWoPcs.SetValue("U_SQC", loDT.GetValue("U_SQC", i), i) '线上判定入库
                         poDagLineWoPcs.SetValue("U_QC", loDT.GetValue("U_QC", i), i) '质检
                         poDagLineWoPcs.SetValue("U_StockIn", loDT.GetValue("U_StockIn", i), i) '入库
