@@ -38,7 +38,7 @@ Public Class Q0110
                 If lsBsType = "B3150" Then
                     CreateZ23DocType2(BubbleEvent, ErrorID)
                 Else
-                    CreateZ23DocType_1(BubbleEvent, ErrorID)
+                    CreateZ23DocType1(BubbleEvent, ErrorID)
                 End If
             End If
         End If
@@ -49,7 +49,7 @@ Public Class Q0110
     '=================================================================================================================
     '产生不合格品处理单的方法
     '=================================================================================================================
-    Private Sub CreateZ23DocType_1(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer)
+    Private Sub CreateZ23DocType1(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer)
 
         Dim loBsDag As DataAccessGate
         Dim liBPLId, liDocEntry, liDocNum As Integer
@@ -263,7 +263,7 @@ Public Class Q0110
 
             End If
 
-            ' Same success check and write-back as in CreateZ23DocType_1.
+            ' Same success check and write-back as in CreateZ23DocType1.
             ErrorID = loBo.Add(True)
             If ErrorID = 0 Then
                 Dim liQcDocEntry, liQcDocNum As Integer
@@ -291,7 +291,7 @@ Public Class Q0110
     '=================================================================================================================
     Private Sub CreateQcTaskDocs(ByRef BubbleEvent As Boolean, ByRef ErrorID As Integer)
 
-        Dim loQcDag, loQcDagGrid, loQcDagGrid1, loQcDagGrid2, loTskDag, loTskDagGrid, loTskDagGrid1 As DataAccessGate
+        Dim loQcDag, loQcChrDag, loQcPcsDag, loQcSamplDag, loTskDag, loTskChrDag, loTskSamplDag As DataAccessGate
         Dim loTskBs As BusinessObject = Nothing
         Dim lsPSDate, lsJudge As String
         Dim lnLowLimit, lnUpLimit, lnQcQty As Decimal
@@ -299,9 +299,9 @@ Public Class Q0110
 
         Try
             loQcDag = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_First)
-            loQcDagGrid = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_Offset14)
-            loQcDagGrid1 = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_Offset15)
-            loQcDagGrid2 = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_Offset18)
+            loQcChrDag = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_Offset14)
+            loQcPcsDag = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_Offset15)
+            loQcSamplDag = Me.MyBusinessObject.GetDAG(et_ArrayOffset.am_Offset18)
             ' Header values are read from the first record.
             loQcDag.Offset = 0
 
@@ -323,22 +323,22 @@ Public Class Q0110
             Integer.TryParse(loQcDag.GetValue("U_BPLId", 0), liBPLId)
 
 
-            For i As Integer = 0 To loQcDagGrid1.GetRecordsCount - 1
+            For i As Integer = 0 To loQcPcsDag.GetRecordsCount - 1
                 Dim liPcsNo, liTskEntry As Integer
-                Integer.TryParse(loQcDagGrid1.GetValue("U_PcsNo", i), liPcsNo)
-                Integer.TryParse(loQcDagGrid1.GetValue("U_TskEntry", i), liTskEntry)
+                Integer.TryParse(loQcPcsDag.GetValue("U_PcsNo", i), liPcsNo)
+                Integer.TryParse(loQcPcsDag.GetValue("U_TskEntry", i), liTskEntry)
                 ' Only process rows that have a step number and no linked task get a task
                 ' document, so running this again on update skips rows already written back below
                 ' and creates no duplicates.
                 If liTskEntry <= 0 AndAlso liPcsNo > 0 Then
-                    lsPSDate = loQcDagGrid1.GetValue("U_PSDate", i)
+                    lsPSDate = loQcPcsDag.GetValue("U_PSDate", i)
                     ' A new Q0140 object is created for each qualifying row, so the header and
                     ' lines start empty for every task; the previous row's object is released.
                     If Not loTskBs Is Nothing Then loTskBs.ReleaseObject()
                     loTskBs = Me.MyBusinessObject.CreateBusinessObject("Q0140")
                     loTskDag = loTskBs.GetDAG(et_ArrayOffset.am_First)
-                    loTskDagGrid = loTskBs.GetDAG(et_ArrayOffset.am_Offset12)
-                    loTskDagGrid1 = loTskBs.GetDAG(et_ArrayOffset.am_Offset14)
+                    loTskChrDag = loTskBs.GetDAG(et_ArrayOffset.am_Offset12)
+                    loTskSamplDag = loTskBs.GetDAG(et_ArrayOffset.am_Offset14)
 
                     loTskDag.Offset = 0
                     loTskDag.SetValue("U_QcCode", lsQcCode)
@@ -357,8 +357,8 @@ Public Class Q0110
                     loTskDag.SetValue("U_Unit", lsItemUom)
                     loTskDag.SetValue("U_ItemVerN", lsItemVerN)
 
-                    loTskDag.SetValue("U_PcsCode", loQcDagGrid1.GetValue("U_PcsCode", i))
-                    loTskDag.SetValue("U_PcsDesp", loQcDagGrid1.GetValue("U_PcsDesp", i))
+                    loTskDag.SetValue("U_PcsCode", loQcPcsDag.GetValue("U_PcsCode", i))
+                    loTskDag.SetValue("U_PcsDesp", loQcPcsDag.GetValue("U_PcsDesp", i))
                     loTskDag.SetValue("U_PcsNo", Convert.ToString(liPcsNo))
                     ' Every task gets the full inspection quantity, not a share of it.
                     loTskDag.SetValue("U_QcQty", Convert.ToString(lnQcQty))
@@ -368,53 +368,53 @@ Public Class Q0110
                     loTskDag.SetValue("U_BPLId", liBPLId.ToString)
                     loTskDag.SetValue("U_QcType", loQcDag.GetValue("U_QcType", 0))
 
-                    loTskDagGrid.SetRecordsCount(0, False)
+                    loTskChrDag.SetRecordsCount(0, False)
 
                     Dim liLineId As Integer = 1
                     ' Characteristic rows are picked by step number and renumbered from 1 for each
                     ' task; for example, rows at index 3 and 5 for step 20 become LineId 1 and 2.
-                    For Each liIndex As Integer In loQcDagGrid.SelectRecords("[U_PcsNo]=" & Convert.ToString(liPcsNo))
-                        loQcDagGrid.Offset = liIndex
-                        loTskDagGrid.SetRecordsCount(loTskDagGrid.GetRecordsCount() + 1, True)
-                        loTskDagGrid.Offset = loTskDagGrid.GetRecordsCount - 1
-                        loTskDagGrid.SetValue("U_CharCode", loQcDagGrid.GetValue("U_CharCode"))
-                        loTskDagGrid.SetValue("U_CharName", loQcDagGrid.GetValue("U_CharName"))
-                        loTskDagGrid.SetValue("LineId", liLineId.ToString)
-                        loTskDagGrid.SetValue("U_Sampling", loQcDagGrid.GetValue("U_Sampling"))
-                        lsJudge = loQcDagGrid.GetValue("U_Judge")
-                        loTskDagGrid.SetValue("U_Judge", lsJudge)
+                    For Each liIndex As Integer In loQcChrDag.SelectRecords("[U_PcsNo]=" & Convert.ToString(liPcsNo))
+                        loQcChrDag.Offset = liIndex
+                        loTskChrDag.SetRecordsCount(loTskChrDag.GetRecordsCount() + 1, True)
+                        loTskChrDag.Offset = loTskChrDag.GetRecordsCount - 1
+                        loTskChrDag.SetValue("U_CharCode", loQcChrDag.GetValue("U_CharCode"))
+                        loTskChrDag.SetValue("U_CharName", loQcChrDag.GetValue("U_CharName"))
+                        loTskChrDag.SetValue("LineId", liLineId.ToString)
+                        loTskChrDag.SetValue("U_Sampling", loQcChrDag.GetValue("U_Sampling"))
+                        lsJudge = loQcChrDag.GetValue("U_Judge")
+                        loTskChrDag.SetValue("U_Judge", lsJudge)
                         ' Limits are copied only for judged characteristics; an unparsable limit
                         ' is written as 0.
                         If lsJudge = "Y" Then
-                            Decimal.TryParse(loQcDagGrid.GetValue("U_LowLimit"), lnLowLimit)
-                            Decimal.TryParse(loQcDagGrid.GetValue("U_UpLimit"), lnUpLimit)
-                            loTskDagGrid.SetValue("U_LowLimit", lnLowLimit.ToString)
-                            loTskDagGrid.SetValue("U_UpLimit", lnUpLimit.ToString)
+                            Decimal.TryParse(loQcChrDag.GetValue("U_LowLimit"), lnLowLimit)
+                            Decimal.TryParse(loQcChrDag.GetValue("U_UpLimit"), lnUpLimit)
+                            loTskChrDag.SetValue("U_LowLimit", lnLowLimit.ToString)
+                            loTskChrDag.SetValue("U_UpLimit", lnUpLimit.ToString)
                         End If
                         liLineId += 1
                     Next
-                    loTskDagGrid1.SetRecordsCount(0, False)
+                    loTskSamplDag.SetRecordsCount(0, False)
 
                     liLineId = 1
                     ' Sampling rows are filtered by the same step number, and their LineId also
                     ' restarts at 1.
-                    For Each liIndex As Integer In loQcDagGrid2.SelectRecords("[U_PcsNo]=" & liPcsNo.ToString)
-                        loQcDagGrid2.Offset = liIndex
-                        loTskDagGrid1.SetRecordsCount(loTskDagGrid1.GetRecordsCount() + 1, True)
-                        loTskDagGrid1.Offset = loTskDagGrid1.GetRecordsCount - 1
-                        loTskDagGrid1.SetValue("LineId", liLineId.ToString)
-                        loTskDagGrid1.SetValue("U_Level", loQcDagGrid2.GetValue("U_Level"))
-                        loTskDagGrid1.SetValue("U_SamplPlan", loQcDagGrid2.GetValue("U_SamplPlan"))
-                        loTskDagGrid1.SetValue("U_SamplName", loQcDagGrid2.GetValue("U_SamplName"))
-                        loTskDagGrid1.SetValue("U_SamplType", loQcDagGrid2.GetValue("U_SamplType"))
-                        loTskDagGrid1.SetValue("U_SamplRate", loQcDagGrid2.GetValue("U_SamplRate"))
-                        loTskDagGrid1.SetValue("U_Dstructive", loQcDagGrid2.GetValue("U_Dstructive"))
-                        loTskDagGrid1.SetValue("U_PcsNo", loQcDagGrid2.GetValue("U_PcsNo"))
-                        loTskDagGrid1.SetValue("U_PcsCode", loQcDagGrid2.GetValue("U_PcsCode"))
-                        loTskDagGrid1.SetValue("U_PcsDesp", loQcDagGrid2.GetValue("U_PcsDesp"))
-                        loTskDagGrid1.SetValue("U_CharCode", loQcDagGrid2.GetValue("U_CharCode"))
-                        loTskDagGrid1.SetValue("U_CharName", loQcDagGrid2.GetValue("U_CharName"))
-                        loTskDagGrid1.SetValue("U_CusSql", loQcDagGrid2.GetValue("U_CusSql"))
+                    For Each liIndex As Integer In loQcSamplDag.SelectRecords("[U_PcsNo]=" & liPcsNo.ToString)
+                        loQcSamplDag.Offset = liIndex
+                        loTskSamplDag.SetRecordsCount(loTskSamplDag.GetRecordsCount() + 1, True)
+                        loTskSamplDag.Offset = loTskSamplDag.GetRecordsCount - 1
+                        loTskSamplDag.SetValue("LineId", liLineId.ToString)
+                        loTskSamplDag.SetValue("U_Level", loQcSamplDag.GetValue("U_Level"))
+                        loTskSamplDag.SetValue("U_SamplPlan", loQcSamplDag.GetValue("U_SamplPlan"))
+                        loTskSamplDag.SetValue("U_SamplName", loQcSamplDag.GetValue("U_SamplName"))
+                        loTskSamplDag.SetValue("U_SamplType", loQcSamplDag.GetValue("U_SamplType"))
+                        loTskSamplDag.SetValue("U_SamplRate", loQcSamplDag.GetValue("U_SamplRate"))
+                        loTskSamplDag.SetValue("U_Dstructive", loQcSamplDag.GetValue("U_Dstructive"))
+                        loTskSamplDag.SetValue("U_PcsNo", loQcSamplDag.GetValue("U_PcsNo"))
+                        loTskSamplDag.SetValue("U_PcsCode", loQcSamplDag.GetValue("U_PcsCode"))
+                        loTskSamplDag.SetValue("U_PcsDesp", loQcSamplDag.GetValue("U_PcsDesp"))
+                        loTskSamplDag.SetValue("U_CharCode", loQcSamplDag.GetValue("U_CharCode"))
+                        loTskSamplDag.SetValue("U_CharName", loQcSamplDag.GetValue("U_CharName"))
+                        loTskSamplDag.SetValue("U_CusSql", loQcSamplDag.GetValue("U_CusSql"))
 
 
 
@@ -431,8 +431,8 @@ Public Class Q0110
                         ' Writing the new task's DocEntry and DocNum onto row i is what makes the
                         ' check above skip this row next time; it is written during the
                         ' before-action, so it is saved with this record.
-                        loQcDagGrid1.SetValue("U_TskEntry", loTskDag.GetValue("DocEntry", 0), i)
-                        loQcDagGrid1.SetValue("U_TskNum", loTskDag.GetValue("DocNum", 0), i)
+                        loQcPcsDag.SetValue("U_TskEntry", loTskDag.GetValue("DocEntry", 0), i)
+                        loQcPcsDag.SetValue("U_TskNum", loTskDag.GetValue("DocNum", 0), i)
                         Me.Message("Q0100001", "成功创建质检作业单：" & loTskDag.GetValue("DocNum", 0), Nothing, et_WarningLevel.wl_Success)
                     End If
                 End If
@@ -492,7 +492,7 @@ Public Class Q0110
                 If lsBsType = "B3150" Then
                     CreateZ23DocType2(BubbleEvent, ErrorID)
                 Else
-                    CreateZ23DocType_1(BubbleEvent, ErrorID)
+                    CreateZ23DocType1(BubbleEvent, ErrorID)
                 End If
             End If
         End If
