@@ -9,8 +9,6 @@ Public Class Q0140 : Inherits UDOExt
         MyBase.New()
     End Sub
 
-    Private ioTempDt As DataTable
-
     ''' <summary>
     ''' U_UpType is cleared in the Finally on every path, so the flag is never saved with the
     ''' task, even when the update is cancelled.
